@@ -1046,7 +1046,7 @@ Public Function CheckCards() As Boolean
 
     If ReaderIsUSB(sReadersAndCards(1, lReaderPointer)) Then
 
-      pioSendPci.dwProtocol = CType(SCardAPI.SCARD_PROTOCOL.SCARD_PROTOCOL_T0, Long)
+      pioSendPci.dwProtocol = CType(SCardAPI.SCARD_PROTOCOL_T0, Long)
       pioSendPci.dbPciLength = Len(pioSendPci)
       'transmit command to the card.
       lngResult = SCardTransmit(lngCard, pioSendPci, abyCommand(0), commandLength, pioSendPci, abyRecvBuffer(0), lngResultBuffer)
@@ -1107,7 +1107,7 @@ checkResponse:
               GoTo checkResponse
             End If
         End Select
-        If sensorCheck Then mainForm.SerialDetectionTimer.Enabled = True
+        If sensorCheck Then Timers.serialDetectionTmr.Enabled = True
 
     End If
 

@@ -361,7 +361,7 @@ Module SCardAPI
     Public Declare Function SCardGetAttrib Lib "winscard.dll" (ByVal hCard As Long, ByVal dwAttrId As Long, ByRef pbAttr As Byte, ByRef pcbAttrLen As Long) As Long
     Public Declare Function SCardSetAttrib Lib "winscard.dll" (ByVal hCard As Long, ByVal dwAttrId As Long, ByRef pbAttr As Byte, ByVal cbAttrLen As Long) As Long
     Public Declare Function SCardListReaderGroupsA Lib "winscard.dll" (ByVal hContext As Long, ByRef mszGroups As String, ByRef pcchGroups As Long) As Long
-    Public Declare Function SCardListReadersA Lib "winscard.dll" (ByVal SCARDCONTEXT As Integer, ByRef mszGroups As String, ByRef mszReaders As String, ByRef pcchrweaders As Integer) As Integer
+    Public Declare Function SCardListReadersA Lib "winscard.dll" (ByVal SCARDCONTEXT As Integer, ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchrweaders As Integer) As Integer
     Public Declare Function SCardListCardsA Lib "winscard.dll" (ByVal hContext As Long, ByRef pbAtr As Byte, ByRef rgguidInterfaces As GUID, ByVal cguidInterfaceCount As Long, ByRef mszCards As String, ByRef pcchCards As Long) As Long
     ''' <summary>
     ''' Same entry point as SCardListCardsA, but the ATR and interface arguments are passed by
@@ -388,9 +388,9 @@ Module SCardAPI
     Public Declare Function SCardGetReaderDeviceInstanceId Lib "winscard.dll" (ByVal hContext As Long, ByRef szReaderName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef szDeviceInstanceId As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef cchDeviceInstanceId As String) As Long
     Public Declare Function SCardLocateCardsA Lib "winscard.dll" (ByVal hContext As Long, ByRef mszCards As String, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Long) As Long
     Public Declare Function SCardGetStatusChangeA Lib "winscard.dll" (ByVal hContext As Integer, ByVal dwTimeout As Integer, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
-    Public Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szReader As String, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByRef phCard As Integer, ByRef pdwActiveProtocol As Integer) As Integer
-    Public Declare Function SCardStatusA Lib "winscard.dll" (ByVal hCard As Integer, ByRef mszReaderNames As String, ByRef pcchrweaderLen As Integer, ByRef pdwState As Integer, ByRef pdwProtocol As Integer, ByRef pbAtr As Byte, ByRef pcbAtrLen As Integer) As Integer
-    Public Declare Function FormatMessageA Lib "kernel32" (ByVal dwFlags As Integer, ByVal lpSources As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByRef lpBuffer As String, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
+    Public Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szReader As String, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByRef phCard As Integer, ByRef pdwActiveProtocol As Integer) As Integer
+    Public Declare Function SCardStatusA Lib "winscard.dll" (ByVal hCard As Integer, ByVal mszReaderNames As String, ByRef pcchrweaderLen As Integer, ByRef pdwState As Integer, ByRef pdwProtocol As Integer, ByRef pbAtr As Byte, ByRef pcbAtrLen As Integer) As Integer
+    Public Declare Function FormatMessageA Lib "kernel32" (ByVal dwFlags As Integer, ByVal lpSources As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
 
 #End Region
 
