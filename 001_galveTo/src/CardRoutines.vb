@@ -1169,7 +1169,7 @@ checkResponse:
 
   Public Function ReaderIsUSB(sreader As String) As Boolean
 
-    If InStr(sreader, "Lisle") > 0 Or sreader Is Nothing Then
+    If InStr(sreader, "SmartCardRack") > 0 Or sreader Is Nothing Then
       ReaderIsUSB = False
     Else
       ReaderIsUSB = True
@@ -1186,7 +1186,7 @@ checkResponse:
     'disconnects all cards
     For Each item In smartcardData
       If Not item.handle = vbNullChar And Len(item.handle) > 0 Then
-        If InStr(FindCardLocation(item.serial), "Lisle") > 0 Then
+        If InStr(FindCardLocation(item.serial), "SmartCardRack") > 0 Then
 
 
           lngResult = SCardAPI.SCardDisconnect(CLng(item.handle), 1)

@@ -457,6 +457,7 @@ Module SerialCardComms
             sReceivedString = ""
             'reset timeout for first byte
             SCRackRxTmr.Interval = 2000
+            realTimeout = False
 
             SCRackRxTmr.Enabled = True
             sTxMessage = "Tx- "
