@@ -4,7 +4,7 @@ Module MessageRoutines
         Static sFileName, sTempPath As String, lFileSize, lBytesReceived As Long, iDataLength As Long
         Dim sMessageData As String
         Dim iLoopCounter, lngError As Long
-        Dim sFilePath As String = Nothing
+        Dim sFilePath As String = General.settings.receivedFilesFolder
 
         Dim sNextByte As String
         Dim sAPDU As String
@@ -118,6 +118,7 @@ Module MessageRoutines
                     'create anew path if it does not exist
                     General.MakePath(sFilePath)
                 End If
+                IO.File.WriteAllBytes(IO.Path.Combine(sFilePath, sFileName), General.HexStringToByteArray(General.StringToHex(sTempPath)))
                 LogicMain.sTxMessage = "?" & Chr(1) & Chr(1) & "A"
                 LogicMain.lCommState = 3
             Case (&H64)
@@ -216,7 +217,7 @@ Module MessageRoutines
                             'CheckIdleSession start
                             Try
 
-                                For i = 1 To smartcardData.Length - 1
+                                For i = 0 To smartcardData.Length - 1
                                     If smartcardData(i).serial.Equals(cardSerial) Then
                                         If Not smartcardData(i).session.Equals("Idle") Then
 

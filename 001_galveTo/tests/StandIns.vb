@@ -6,7 +6,9 @@ Module StandIns
     Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "galveTo-tests-" & Process.GetCurrentProcess().Id)
     Public ReadOnly PostsFile As String = IO.Path.Combine(Folder, "posts.txt")
     Public ReadOnly PcscLog As String = IO.Path.Combine(Folder, "pcsc.log")
+    Public ReadOnly RackPort As String = IO.Path.Combine(Folder, "rack0")
     Private server As Process
+    Private ReadOnly racks As New Dictionary(Of String, Process)
     Private serverAddress As String
 
     Public Function StubsFolder() As String
@@ -31,17 +33,65 @@ Module StandIns
         General.settings = New General.AppSettings With {.serverAddress = serverAddress, .veldelixBaseRemAuthEnabled = True,
             .onlineRemAuthEnabled = True, .logFolder = IO.Path.Combine(Folder, "logs"), .receivedFilesFolder = IO.Path.Combine(Folder, "received")}
         LogRoutines.sLogFile = Nothing
+        If IO.Directory.Exists(General.settings.logFolder) Then IO.Directory.Delete(General.settings.logFolder, True)
+        If IO.Directory.Exists(General.settings.receivedFilesFolder) Then IO.Directory.Delete(General.settings.receivedFilesFolder, True)
         General.smartcardData = {}
         General.currentSessions.Clear()
         General.currentSession = Nothing
         CardRoutines.cardCounter = -1
+        Environment.SetEnvironmentVariable("FTDI_STANDIN_PORTS", Nothing)
+        SerialCardComms.SCRackComm.ForEach(Sub(port) port.Close())
+        SerialCardComms.SCRackComm.Clear()
+        SerialCardComms.oldDevs = 0
+        General.oldNoPorts = 0
+        SerialCardComms.lNumOfPorts = 0
+        ReDim SerialCardComms.SerialComPorts(0)
         SerialCardComms.unresponsiveReaders.Clear()
+        If pingTmr IsNot Nothing Then StopTimers()
         Timers.createTimers()
         StopTimers()
     End Sub
 
+    ''' <summary>
+    ''' Boards of the rack on RackPort as "address = card file" lines; the FTDI stand-in lists
+    ''' the given ports.
+    ''' </summary>
+    Public Sub Rack(ByVal boards() As String, ParamArray ports() As String)
+        If ports.Length = 0 Then ports = {RackPort}
+        For Each sPort In ports
+            IO.File.WriteAllLines(sPort & ".txt", If(sPort = RackPort, boards, {}))
+            If Not racks.ContainsKey(sPort) Then
+                racks(sPort) = Background(IO.Path.Combine(StubsFolder(), "native", "rack"), sPort & " " & sPort & ".txt")
+                Do Until IO.File.Exists(sPort)
+                    Threading.Thread.Sleep(50)
+                Loop
+            End If
+        Next
+        IO.File.WriteAllLines(IO.Path.Combine(Folder, "ports.txt"), ports)
+        Environment.SetEnvironmentVariable("FTDI_STANDIN_PORTS", IO.Path.Combine(Folder, "ports.txt"))
+    End Sub
+
+    ''' <summary>
+    ''' A rack with these boards, found and opened as Main does.
+    ''' </summary>
+    Public Sub OpenRack(ParamArray boards() As String)
+        Rack(boards)
+        SerialCardComms.GetComPorts()
+        SerialCardComms.DefineComPorts()
+        ' Replies left on the pseudo-terminal by an earlier test are dropped.
+        SerialCardComms.SCRackComm(0).DiscardInBuffer()
+        General.sReceivedString = ""
+    End Sub
+
+    ''' <summary>
+    ''' The log of this test's run.
+    ''' </summary>
+    Public Function LogText() As String
+        Return IO.File.ReadAllText(LogRoutines.sLogFile)
+    End Function
+
     Public Sub StopTimers()
-        For Each tmr In {pingTmr, checkCardsTmr, win8CardPingTmr, newLogTmr, serialDetectionTmr, cardUpdateTmr, pingRackTmr, unrespPingTmr}
+        For Each tmr In {pingTmr, checkCardsTmr, win8CardPingTmr, newLogTmr, serialDetectionTmr, SCRackRxTmr, cardUpdateTmr, pingRackTmr, unrespPingTmr}
             tmr.Enabled = False
         Next
     End Sub
@@ -68,6 +118,41 @@ Module StandIns
         Return Array.FindAll(IO.File.ReadAllLines(PostsFile), Function(l) Not l.StartsWith("HOST_PING"))
     End Function
 
+    ''' <summary>
+    ''' A post as the server stand-in records it, its data's non-printing bytes as \xNN.
+    ''' </summary>
+    Public Function Post(ByVal sCommand As String, ByVal sSession As String, ByVal sData As String) As String
+        Dim sShown As String = ""
+        For Each c In sData
+            sShown &= If(AscW(c) >= 32 AndAlso AscW(c) < 127 AndAlso c <> "\"c, c, "\x" & Hex(AscW(c)).PadLeft(2, "0"c))
+        Next
+        Return sCommand & vbTab & sSession & vbTab & sShown
+    End Function
+
+    ''' <summary>
+    ''' A server message: its command, its length, the body and a checksum.
+    ''' </summary>
+    Public Function Message(ByVal iCommand As Integer, ByVal sBody As String) As String
+        Dim s As String = ChrW(iCommand) & ChrW(Len(sBody) + 3) & sBody
+        Return s & General.CheckSum(s)
+    End Function
+
+    ''' <summary>
+    ''' 0x91: take one of these cards (serials separated by "|") for the session.
+    ''' </summary>
+    Public Function TakeCard(ByVal sSerials As String) As String
+        Return Message(&H91, Chr(1) & "SRC1&DEPOT&0001&C&" & sSerials)
+    End Function
+
+    ''' <summary>
+    ''' Queues a server message for a session and lets galveTo fetch it, as its ping timer does.
+    ''' </summary>
+    Public Sub Answer(ByVal sSession As String, ByVal sMessage As String)
+        Queue(sSession, General.StringToHex(sMessage))
+        HttpRoutines.PingTimer()
+        StopTimers()
+    End Sub
+
     Public Sub Queue(ByVal sSession As String, ByVal sMessageHex As String)
         Using client As New Net.WebClient()
             client.UploadString(serverAddress & "queue", "session=" & sSession & "&message=" & sMessageHex)
@@ -75,14 +160,13 @@ Module StandIns
     End Sub
 
     Private Sub StartServer()
+        IO.Directory.CreateDirectory(Folder)
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
         Dim iPort As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
         listener.Stop()
         serverAddress = "http://127.0.0.1:" & iPort & "/"
-        server = Process.Start(New ProcessStartInfo("python3", IO.Path.Combine(StubsFolder(), "server.py") & " " & iPort & " " & PostsFile) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() server.Kill()
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() server.Kill()
+        server = Background("python3", IO.Path.Combine(StubsFolder(), "server.py") & " " & iPort & " " & PostsFile)
         For i = 1 To 50
             Try
                 Using client As New Net.Sockets.TcpClient("127.0.0.1", iPort)
@@ -93,4 +177,15 @@ Module StandIns
             End Try
         Next
     End Sub
+
+    ''' <summary>
+    ''' Starts a stand-in that ends with the tests; its output is read and dropped.
+    ''' </summary>
+    Private Function Background(ByVal sProgram As String, ByVal sArguments As String) As Process
+        Dim child As Process = Process.Start(New ProcessStartInfo(sProgram, sArguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        child.BeginOutputReadLine()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() child.Kill()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() child.Kill()
+        Return child
+    End Function
 End Module

@@ -1,0 +1,118 @@
+Public Class RackTests
+    Private Const Reader1 As String = "PritaFen-SmartCardRack 0:Reader 1"
+    Private Const Reader3 As String = "PritaFen-SmartCardRack 0:Reader 3"
+
+    Private Function Frame(ByVal sHex As String) As Byte()
+        Return General.HexStringToByteArray(sHex)
+    End Function
+
+    ' The whole job: 255 addresses at about 2 s each under Mono, so this test takes minutes.
+    <Fact>
+    Public Sub RackStartUpReportsTheCardsInTheRackBesideThePcscReader()
+        Prepare("Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08"))
+        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"), "2 =", "3 = " & Card("mute.card", "# no ATR"))
+        LogicMain.bStartUp = True
+        CardRoutines.CardReader_Start()
+        LogicMain.bStartUp = False
+        StopTimers()
+
+        Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 1" & vbLf, LogText())
+        Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 2" & vbLf, LogText())
+        Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 3" & vbLf, LogText())
+        Assert.Equal({"HOST_ADD_CARD" & vbTab & vbTab & "11223344556677880102030405060708;Reader A",
+                      "HOST_ADD_CARD" & vbTab & vbTab & "C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8;" & Reader1,
+                      "HOST_CARD_UNRESPONSIVE" & vbTab & vbTab & Reader3}, Posts())
+    End Sub
+
+    <Fact>
+    Public Sub TheChecksumBringsTheFrameToZero()
+        ' 55 AB 00 00: the header alone sums to 0x100, so the checksum byte is 00.
+        Prepare()
+        OpenRack("171 =")
+        Assert.Equal(1, SerialCardComms.SendSerialMessage("00", 0, 171))
+        Assert.Equal("HIT", SerialCardComms.lBoardList(0, 171))
+        Assert.Equal("No card", SerialCardComms.lBoardList(1, 171))
+    End Sub
+
+    <Fact>
+    Public Sub AReplySplitOverTwoReadsIsJoined()
+        Prepare()
+        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"))
+        SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA"), 0, 5)
+        Threading.Thread.Sleep(500)
+        Dim firstRead(2) As Byte
+        SerialCardComms.SCRackComm(0).Read(firstRead, 0, 3)
+        General.sReceivedString = Replace(General.BinToHex(CardRoutines.BytesToString(firstRead, 3)), " ", "")
+
+        SerialCardComms.CardRackMsgIncoming(0)
+
+        Assert.Equal(2, SerialCardComms.bSerialStatusByte)
+        Assert.Equal("HIT", SerialCardComms.lBoardList(1, 1))
+        Assert.Equal("", General.sReceivedString)
+    End Sub
+
+    <Fact>
+    Public Sub TwoRepliesInOneReadAreBothTakenAndTheAddressedOneAnswers()
+        Prepare()
+        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"), "2 =")
+        ' Board 2's reply is waiting when board 1 is polled.
+        SerialCardComms.SCRackComm(0).Write(Frame("55 02 00 00 A9"), 0, 5)
+        Threading.Thread.Sleep(500)
+
+        Assert.Equal(2, SerialCardComms.Serial_GetStatus(Reader1))
+        Assert.Equal("No card", SerialCardComms.lBoardList(1, 2))
+        Assert.Equal("HIT", SerialCardComms.lBoardList(1, 1))
+    End Sub
+
+    <Fact>
+    Public Sub TheRackPingFindsACardTakenOutAndResyncs()
+        Prepare()
+        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"), "2 =", "3 = " & Card("mute.card", "# no ATR"))
+        For iBoard = 1 To 3
+            SerialCardComms.SendSerialMessage("00", 0, iBoard)
+        Next
+        SerialCardComms.bOutOfSync = False
+        SerialCardComms.SendSerialMessage("C0", 0, 0)
+        Assert.False(SerialCardComms.bOutOfSync)
+
+        Rack({"1 =", "2 =", "3 = mute.card"})
+        SerialCardComms.SendSerialMessage("C0", 0, 0)
+        Timers.syncTmr.Enabled = False
+
+        Assert.True(SerialCardComms.bOutOfSync)
+        Assert.Contains("Reader 0 is out of sync", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub TheMuteCardTakenOutOfTheRackIsReported()
+        Prepare()
+        OpenRack("3 =")
+        SerialCardComms.unresponsiveReaders.Add(Reader3)
+
+        Assert.Equal(1, SerialCardComms.Serial_GetStatus(Reader3))
+        StopTimers()
+
+        Assert.Equal({"HOST_CARD_REMUNRESPONSIVE" & vbTab & vbTab & Reader3}, Posts())
+        Assert.Empty(SerialCardComms.unresponsiveReaders)
+    End Sub
+
+    <Fact>
+    Public Sub ASecondRackPortIsFoundAndTheReadersRestart()
+        Prepare()
+        OpenRack("1 =")
+        Rack({"1 ="}, RackPort, RackPort.Replace("rack0", "rack1"))
+        ' The restart enumerates every address of both racks; it is cut short once it has begun.
+        Dim search As New Threading.Thread(AddressOf SerialCardComms.CheckForNewSerialDevices)
+        search.Start()
+        Do Until LogText().Contains("Tx- 55 01 00 00 AA")
+            Threading.Thread.Sleep(100)
+        Loop
+        SerialCardComms.lNumOfPorts = 0
+        search.Join()
+        StopTimers()
+
+        Assert.Equal({RackPort, RackPort.Replace("rack0", "rack1")}, SerialCardComms.SerialComPorts)
+        Assert.True(SerialCardComms.SCRackComm(1).IsOpen)
+        Assert.Contains("Searching for new serial readers", LogText())
+    End Sub
+End Class
