@@ -60,6 +60,7 @@ namespace finishInstallation
                 td.Principal.LogonType = TaskLogonType.ServiceAccount;
                 td.Settings.ExecutionTimeLimit = TimeSpan.FromSeconds(0);
                 td.Actions.Add(new ExecAction(appDir + "galveTo.exe", null, null));
+                ts.RootFolder.RegisterTaskDefinition(@"Run VeldelixHost Daily", td, TaskCreation.CreateOrUpdate, "System", null, TaskLogonType.S4U);
             }
 
             System.Diagnostics.Process.Start(appDir + "\\galveTo.exe");
