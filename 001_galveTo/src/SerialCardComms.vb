@@ -604,6 +604,7 @@ Module SerialCardComms
                             End If
 
                             Log("Rx-" + System.Text.RegularExpressions.Regex.Replace(sReceivedString, ".{2}", "$0 "))
+                            lCurrentBoard = CInt("&H" + Mid(sReceivedString, 3, 2))
                             ProcessSerialMessage(Index, sReceivedString)
                             If msgSentTo = lCurrentBoard Then
                                 SCRackRxTmr.Enabled = False

@@ -4,10 +4,7 @@ Public Class CardWatchTests
 
     Private Sub StartWith(ParamArray readers() As String)
         Prepare(readers)
-        LogicMain.bStartUp = True
-        CardRoutines.CardReader_Start()
-        LogicMain.bStartUp = False
-        StopTimers()
+        StartReaders()
         IO.File.WriteAllText(PostsFile, "")
     End Sub
 
@@ -43,6 +40,17 @@ Public Class CardWatchTests
         StopTimers()
 
         Assert.Equal({Post("HOST_CARD_UNRESPONSIVE", "", "Reader A")}, Posts())
+    End Sub
+
+    <Fact>
+    Public Sub AnUnresponsiveReaderIsCheckedAgain()
+        StartWith("Reader A = " & Card("mute.card", "# no ATR"))
+
+        Readers("Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08"))
+        SerialCardComms.pingUnresp_Timer()
+        StopTimers()
+
+        Assert.Equal({Post("HOST_ADD_CARD", "", SerialA & ";Reader A")}, Posts())
     End Sub
 
     <Fact>

@@ -22,10 +22,7 @@ Public Class MessageTests
     Private Sub PrepareTwoCards()
         Prepare("Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08", "00 CA 01 00 00 = 61 2B", "00 C0 00 00 2B = " & Registration),
                 "Reader B = " & CompanyCard("b.card", "A1 A2 A3 A4 A5 A6 A7 A8", "B1 B2 B3 B4 B5 B6 B7 B8"))
-        LogicMain.bStartUp = True
-        CardRoutines.CardReader_Start()
-        LogicMain.bStartUp = False
-        StopTimers()
+        StartReaders()
         IO.File.WriteAllText(PostsFile, "")
         IO.File.WriteAllText(PcscLog, "")
     End Sub
@@ -61,13 +58,10 @@ Public Class MessageTests
     <Fact>
     Public Sub ASessionExchangesWithACardInTheRack()
         Prepare()
-        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"))
+        OpenRack("1 = " & RackCard())
         SerialCardComms.SendSerialMessage("00", 0, 1)
         General.oldNoPorts = 1
-        LogicMain.bStartUp = True
-        CardRoutines.CardReader_Start()
-        LogicMain.bStartUp = False
-        StopTimers()
+        StartReaders()
 
         Answer("S1", TakeCard("C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8"))
         Answer("S1", Exchange(2, "00 B0 00 00 08"))

@@ -10,11 +10,8 @@ Public Class RackTests
     <Fact>
     Public Sub RackStartUpReportsTheCardsInTheRackBesideThePcscReader()
         Prepare("Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08"))
-        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"), "2 =", "3 = " & Card("mute.card", "# no ATR"))
-        LogicMain.bStartUp = True
-        CardRoutines.CardReader_Start()
-        LogicMain.bStartUp = False
-        StopTimers()
+        OpenRack("1 = " & RackCard(), "2 =", "3 = " & Card("mute.card", "# no ATR"))
+        StartReaders()
 
         Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 1" & vbLf, LogText())
         Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 2" & vbLf, LogText())
@@ -37,7 +34,7 @@ Public Class RackTests
     <Fact>
     Public Sub AReplySplitOverTwoReadsIsJoined()
         Prepare()
-        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"))
+        OpenRack("1 = " & RackCard())
         SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA"), 0, 5)
         Threading.Thread.Sleep(500)
         Dim firstRead(2) As Byte
@@ -54,7 +51,7 @@ Public Class RackTests
     <Fact>
     Public Sub TwoRepliesInOneReadAreBothTakenAndTheAddressedOneAnswers()
         Prepare()
-        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"), "2 =")
+        OpenRack("1 = " & RackCard(), "2 =")
         ' Board 2's reply is waiting when board 1 is polled.
         SerialCardComms.SCRackComm(0).Write(Frame("55 02 00 00 A9"), 0, 5)
         Threading.Thread.Sleep(500)
@@ -67,7 +64,7 @@ Public Class RackTests
     <Fact>
     Public Sub TheRackPingFindsACardTakenOutAndResyncs()
         Prepare()
-        OpenRack("1 = " & CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8"), "2 =", "3 = " & Card("mute.card", "# no ATR"))
+        OpenRack("1 = " & RackCard(), "2 =", "3 = " & Card("mute.card", "# no ATR"))
         For iBoard = 1 To 3
             SerialCardComms.SendSerialMessage("00", 0, iBoard)
         Next

@@ -81,6 +81,7 @@ Module StandIns
         ' Replies left on the pseudo-terminal by an earlier test are dropped.
         SerialCardComms.SCRackComm(0).DiscardInBuffer()
         General.sReceivedString = ""
+        SerialCardComms.bSerialStatusByte = 0
     End Sub
 
     ''' <summary>
@@ -110,6 +111,23 @@ Module StandIns
         lines.AddRange(more)
         Return Card(sName, lines.ToArray())
     End Function
+
+    ''' <summary>
+    ''' The card of the rack tests, serial C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8.
+    ''' </summary>
+    Public Function RackCard() As String
+        Return CompanyCard("c.card", "C1 C2 C3 C4 C5 C6 C7 C8", "D1 D2 D3 D4 D5 D6 D7 D8")
+    End Function
+
+    ''' <summary>
+    ''' Starts the card readers as Main does, then stops the timers that starts.
+    ''' </summary>
+    Public Sub StartReaders()
+        LogicMain.bStartUp = True
+        CardRoutines.CardReader_Start()
+        LogicMain.bStartUp = False
+        StopTimers()
+    End Sub
 
     ''' <summary>
     ''' The server stand-in's posts: command, session and data, tab-separated.

@@ -10,10 +10,7 @@ Public Class StartUpTests
                          "Reader D = " & Card("mute.card", "# no ATR"))
         SerialCardComms.GetComPorts()
         SerialCardComms.DefineComPorts()
-        LogicMain.bStartUp = True
-        CardRoutines.CardReader_Start()
-        LogicMain.bStartUp = False
-        StandIns.StopTimers()
+        StartReaders()
 
         Assert.Equal({"HOST_ADD_CARD" & vbTab & vbTab & SerialA & ";Reader A",
                       "HOST_ADD_CARD" & vbTab & vbTab & SerialB & ";Reader B",
@@ -26,10 +23,7 @@ Public Class StartUpTests
     <Fact>
     Public Sub ACardThatRefusesTheSerialNumberReadIsUnresponsive()
         StandIns.Prepare("Reader A = " & Card("refusing.card", "atr 3B 95 13 81 01 80 73 FF 01 00 0B", "00 B0 = 69 82", "= 90 00"))
-        LogicMain.bStartUp = True
-        CardRoutines.CardReader_Start()
-        LogicMain.bStartUp = False
-        StandIns.StopTimers()
+        StartReaders()
 
         Assert.Equal({"HOST_CARD_UNRESPONSIVE" & vbTab & vbTab & "Reader A"}, StandIns.Posts())
         Assert.Equal(CardRoutines.SERIAL_NOT_VALID, CardRoutines.sReadersAndCards(2, 1))
