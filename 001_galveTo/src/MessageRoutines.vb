@@ -118,7 +118,7 @@ Module MessageRoutines
                     'create anew path if it does not exist
                     General.MakePath(sFilePath)
                 End If
-                IO.File.WriteAllBytes(IO.Path.Combine(sFilePath, sFileName), General.HexStringToByteArray(General.StringToHex(sTempPath)))
+                IO.File.WriteAllBytes(IO.Path.Combine(sFilePath, sFileName), Text.Encoding.GetEncoding(28591).GetBytes(sTempPath))
                 LogicMain.sTxMessage = "?" & Chr(1) & Chr(1) & "A"
                 LogicMain.lCommState = 3
             Case (&H64)

@@ -8,10 +8,6 @@ Public Class CardWatchTests
         IO.File.WriteAllText(PostsFile, "")
     End Sub
 
-    Private Sub Readers(ParamArray lines() As String)
-        IO.File.WriteAllLines(IO.Path.Combine(Folder, "readers.txt"), lines)
-    End Sub
-
     <Fact>
     Public Sub CardsPutInAndTakenOutAreReported()
         Dim a As String = CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08")

@@ -27,7 +27,7 @@ Module StandIns
         If server Is Nothing Then StartServer()
         IO.File.WriteAllText(PostsFile, "")
         IO.File.WriteAllText(PcscLog, "")
-        IO.File.WriteAllLines(IO.Path.Combine(Folder, "readers.txt"), readers)
+        StandIns.Readers(readers)
         Environment.SetEnvironmentVariable("PCSC_STANDIN_READERS", IO.Path.Combine(Folder, "readers.txt"))
         Environment.SetEnvironmentVariable("PCSC_STANDIN_LOG", PcscLog)
         General.settings = New General.AppSettings With {.serverAddress = serverAddress, .veldelixBaseRemAuthEnabled = True,
@@ -50,6 +50,13 @@ Module StandIns
         If pingTmr IsNot Nothing Then StopTimers()
         Timers.createTimers()
         StopTimers()
+    End Sub
+
+    ''' <summary>
+    ''' The PC/SC stand-in's readers, "name = card file" a line; it reads them on each call.
+    ''' </summary>
+    Public Sub Readers(ParamArray lines() As String)
+        IO.File.WriteAllLines(IO.Path.Combine(Folder, "readers.txt"), lines)
     End Sub
 
     ''' <summary>
