@@ -218,7 +218,7 @@ Module MessageRoutines
                             Try
 
                                 For i = 0 To smartcardData.Length - 1
-                                    If smartcardData(i).serial.Equals(cardSerial) Then
+                                    If smartcardData(i).serial IsNot Nothing AndAlso smartcardData(i).serial.Equals(cardSerial) Then
                                         If Not smartcardData(i).session.Equals("Idle") Then
 
                                             Dim sessionAge As Double = (DateTime.Now.Ticks - smartcardData(i).timestamp) / 1000

@@ -19,9 +19,14 @@ Public Class MessageTests
         Return sData & General.CheckSum(sData)
     End Function
 
-    Private Sub PrepareTwoCards()
-        Prepare("Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08", "00 CA 01 00 00 = 61 2B", "00 C0 00 00 2B = " & Registration),
-                "Reader B = " & CompanyCard("b.card", "A1 A2 A3 A4 A5 A6 A7 A8", "B1 B2 B3 B4 B5 B6 B7 B8"))
+    ''' <summary>
+    ''' Readers A and B with company cards, and the given readers between them.
+    ''' </summary>
+    Private Sub PrepareTwoCards(ParamArray between() As String)
+        Dim readers As New List(Of String) From {"Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08", "00 CA 01 00 00 = 61 2B", "00 C0 00 00 2B = " & Registration)}
+        readers.AddRange(between)
+        readers.Add("Reader B = " & CompanyCard("b.card", "A1 A2 A3 A4 A5 A6 A7 A8", "B1 B2 B3 B4 B5 B6 B7 B8"))
+        Prepare(readers.ToArray())
         StartReaders()
         IO.File.WriteAllText(PostsFile, "")
         IO.File.WriteAllText(PcscLog, "")
@@ -84,13 +89,13 @@ Public Class MessageTests
 
     <Fact>
     Public Sub ACardThatASessionHoldsIsRefusedToAnother()
-        PrepareTwoCards()
-        Answer("S1", TakeCard(SerialA))
+        PrepareTwoCards("Reader E =")
+        Answer("S1", TakeCard(SerialB))
 
-        Answer("S2", TakeCard(SerialA))
+        Answer("S2", TakeCard(SerialB))
 
         Assert.Equal(Post("HOST_MULTI_PLEASE_ERROR", "S2", "S2"), Posts().Last())
-        Assert.Equal("S1", General.smartcardData(0).session)
+        Assert.Equal("S1", General.smartcardData(2).session)
         Assert.Equal({"S1"}, General.currentSessions)
     End Sub
 
