@@ -6,7 +6,17 @@ Public Class RackTests
         Return General.HexStringToByteArray(sHex)
     End Function
 
-    ' The whole job: 255 addresses at about 2 s each under Mono, so this test takes minutes.
+    ''' <summary>
+    ''' Puts a port that raises no DataReceived in place of the rack's, so that a reply waits in it
+    ''' until the test or SCRackRx_Timer reads it.
+    ''' </summary>
+    Private Sub UnwatchedPort()
+        SerialCardComms.SCRackComm(0).Close()
+        SerialCardComms.SCRackComm(0) = New IO.Ports.SerialPort(RackPort)
+        SerialCardComms.SCRackComm(0).Open()
+    End Sub
+
+    ' The whole job: every address of the rack is polled, then the cards are read.
     <Fact>
     Public Sub RackStartUpReportsTheCardsInTheRackBesideThePcscReader()
         Prepare("Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08"))
@@ -35,6 +45,7 @@ Public Class RackTests
     Public Sub AReplySplitOverTwoReadsIsJoined()
         Prepare()
         OpenRack("1 = " & RackCard())
+        UnwatchedPort()
         SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA"), 0, 5)
         Threading.Thread.Sleep(500)
         Dim firstRead(2) As Byte
@@ -52,6 +63,7 @@ Public Class RackTests
     Public Sub TwoRepliesInOneReadAreBothTakenAndTheAddressedOneAnswers()
         Prepare()
         OpenRack("1 = " & RackCard(), "2 =")
+        UnwatchedPort()
         ' Board 2's reply is waiting when board 1 is polled.
         SerialCardComms.SCRackComm(0).Write(Frame("55 02 00 00 A9"), 0, 5)
         Threading.Thread.Sleep(500)
@@ -65,19 +77,24 @@ Public Class RackTests
     Public Sub TheRackPingFindsACardTakenOutAndResyncs()
         Prepare()
         OpenRack("1 = " & RackCard(), "2 =", "3 = " & Card("mute.card", "# no ATR"))
-        For iBoard = 1 To 3
-            SerialCardComms.SendSerialMessage("00", 0, iBoard)
-        Next
+        StartReaders()
         SerialCardComms.bOutOfSync = False
         SerialCardComms.SendSerialMessage("C0", 0, 0)
         Assert.False(SerialCardComms.bOutOfSync)
 
-        Rack({"1 =", "2 =", "3 = mute.card"})
+        Rack({"1 =", "2 = c.card", "3 = mute.card"})
         SerialCardComms.SendSerialMessage("C0", 0, 0)
-        Timers.syncTmr.Enabled = False
-
         Assert.True(SerialCardComms.bOutOfSync)
         Assert.Contains("Reader 0 is out of sync", LogText())
+        ' The resync's restart of the readers clears bOutOfSync when it ends.
+        For i = 1 To 600
+            If Not SerialCardComms.bOutOfSync Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        StopTimers()
+
+        Assert.False(SerialCardComms.bOutOfSync)
+        Assert.Equal(Post("HOST_ADD_CARD", "", "C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8;PritaFen-SmartCardRack 0:Reader 2"), Posts().Last())
     End Sub
 
     <Fact>
@@ -98,14 +115,8 @@ Public Class RackTests
         Prepare()
         OpenRack("1 =")
         Rack({"1 ="}, RackPort, RackPort.Replace("rack0", "rack1"))
-        ' The restart enumerates every address of both racks; it is cut short once it has begun.
-        Dim search As New Threading.Thread(AddressOf SerialCardComms.CheckForNewSerialDevices)
-        search.Start()
-        Do Until LogText().Contains("Tx- 55 01 00 00 AA")
-            Threading.Thread.Sleep(100)
-        Loop
-        SerialCardComms.lNumOfPorts = 0
-        search.Join()
+
+        SerialCardComms.CheckForNewSerialDevices()
         StopTimers()
 
         Assert.Equal({RackPort, RackPort.Replace("rack0", "rack1")}, SerialCardComms.SerialComPorts)

@@ -8,7 +8,9 @@
  * status, data, checksum. For addresses 1-255, "00" gives status 0 where no board is, 1 for a
  * board with no card, 2 for a card; "20" resets the card (5 with its ATR, 3 for a mute card);
  * "40" and a command gives the card's answer (status 5). "C0" to address 0 gives status C5 and a
- * state byte for each address from 1 to the highest board, 0x10 + its "00" status (3: mute). */
+ * state byte for each address from 1 to the highest board, 0x10 + its "00" status (3: mute).
+ * Each reply is sent 10 ms after its request: a rack behind a USB serial link answers some
+ * milliseconds later, not at once. */
 #define _XOPEN_SOURCE 600
 #define _DEFAULT_SOURCE
 #include "card.h"
@@ -47,6 +49,7 @@ static void reply(int fd, int address, int status, const unsigned char *data, si
     format_hex(frame, length + 5, hex);
     printf("Rx %s\n", hex);
     fflush(stdout);
+    usleep(10000);
     if (write(fd, frame, length + 5) < 0)
         perror("write");
 }
