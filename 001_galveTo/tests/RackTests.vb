@@ -50,7 +50,7 @@ Public Class RackTests
         Threading.Thread.Sleep(500)
         Dim firstRead(2) As Byte
         SerialCardComms.SCRackComm(0).Read(firstRead, 0, 3)
-        General.sReceivedString = Replace(General.BinToHex(CardRoutines.BytesToString(firstRead, 3)), " ", "")
+        General.sReceivedString = General.StringToHex(CardRoutines.BytesToString(firstRead, 3))
 
         SerialCardComms.CardRackMsgIncoming(0)
 
