@@ -76,13 +76,13 @@ Module SCardAPI
 
 #Region " General Smart Card Information Structures "
     ''' <summary>
-    ''' Dim fields here are Public. Data1 is a 64-bit Long and Data4 is an unsized array reference.
+    ''' Dim fields here are Public. The layout is the native 16-byte GUID, Data4 eight bytes inline.
     ''' </summary>
     Public Structure GUID
-        Dim Data1 As Long
-        Dim Data2 As Integer
-        Dim Data3 As Integer
-        Dim Data4() As Byte
+        Dim Data1 As Integer
+        Dim Data2 As Short
+        Dim Data3 As Short
+        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=8)> Dim Data4() As Byte
     End Structure
 #End Region
 
@@ -345,13 +345,13 @@ Module SCardAPI
     ''' others. Each call converts the value to the width its own declaration uses.
     ''' </summary>
     Public Declare Function SCardEstablishContext Lib "winscard.dll" (ByVal dwScope As Integer, ByVal pvReserved1 As IntPtr, ByVal pvReserved2 As IntPtr, ByRef phContext As IntPtr) As Integer
-    Public Declare Function SCardReleaseContext Lib "winscard.dll" (ByVal hContext As Long) As Long
+    Public Declare Function SCardReleaseContext Lib "winscard.dll" (ByVal hContext As Integer) As Integer
     Public Declare Function SCardFreeMemory Lib "winscard.dll" (ByVal hContext As Long, ByVal pvMem As Long) As Long
     Public Declare Function SCardCancel Lib "winscard.dll" (ByVal hContext As Integer) As Integer
     Public Declare Function SCardReconnect Lib "winscard.dll" (ByVal hCard As Long, ByVal dwShareMode As Long, ByVal dwPreferredProtocols As Long, ByVal dwInitialization As Long, ByRef pdwActiveProtocol As Long) As Long
     Public Declare Function SCardDisconnect Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwDisposition As Integer) As Integer
     Public Declare Function SCardBeginTransaction Lib "winscard.dll" (ByVal hCard As Integer) As Integer
-    Public Declare Function SCardEndTransaction Lib "winscard.dll" (ByVal hCard As Long, ByVal dwDisposition As Long) As Long
+    Public Declare Function SCardEndTransaction Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwDisposition As Integer) As Integer
     ''' <summary>
     ''' Pass the first element of a byte array for each buffer. cbSendLength and pcbRecvLength tell
     ''' the native side how many bytes follow it. pcbRecvLength is updated to the received count.
@@ -385,7 +385,7 @@ Module SCardAPI
     Public Declare Function SCardIntroduceCardTypeA Lib "winscard.dll" (ByVal hContext As Long, ByRef szCardName As String, ByRef pguidPrimaryProvider As GUID, ByRef pguidInterfaces As GUID, ByVal dwInterfaceCount As Long, ByRef pbAtr As String, ByRef pbAtrMask As String, ByVal cbAtrLen As Long) As Long
     Public Declare Function SCardSetCardTypeProviderNameA Lib "winscard.dll" (ByVal hContext As Long, ByRef szCardName As String, ByVal dwProviderId As Long, ByRef szProvider As String) As Long
     Public Declare Function SCardForgetCardTypeA Lib "winscard.dll" (ByVal hContext As Long, ByRef szCardName As String) As Long
-    Public Declare Function SCardGetReaderDeviceInstanceId Lib "winscard.dll" (ByVal hContext As Long, ByRef szReaderName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef szDeviceInstanceId As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef cchDeviceInstanceId As String) As Long
+    Public Declare Function SCardGetReaderDeviceInstanceId Lib "winscard.dll" (ByVal hContext As Integer, ByVal szReaderName As String, ByVal szDeviceInstanceId As String, ByRef cchDeviceInstanceId As Integer) As Integer
     Public Declare Function SCardLocateCardsA Lib "winscard.dll" (ByVal hContext As Long, ByRef mszCards As String, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Long) As Long
     Public Declare Function SCardGetStatusChangeA Lib "winscard.dll" (ByVal hContext As Integer, ByVal dwTimeout As Integer, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
     Public Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szReader As String, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByRef phCard As Integer, ByRef pdwActiveProtocol As Integer) As Integer

@@ -98,7 +98,7 @@ int32_t SCardEstablishContext(int32_t dwScope, void *pvReserved1, void *pvReserv
     return 0;
 }
 
-int64_t SCardReleaseContext(int64_t hContext)
+int32_t SCardReleaseContext(int32_t hContext)
 {
     return 0;
 }
