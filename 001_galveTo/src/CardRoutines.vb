@@ -348,7 +348,7 @@ Module CardRoutines
           result = lGetCardResponse("", x)
           result = lGetCardResponse(Chr(&H0) & ChrW(&HB0) & Chr(&H0) & Chr(&H1) & Chr(&H8), sCardType)
           sCardType = Replace(BinToHex(sCardType), " ", "")
-          sCardType = Left(sCardType, Len(sCardType) - 4)
+          If result = 0 Then sCardType = Left(sCardType, Len(sCardType) - 4)
         End If
       End If
     Else
@@ -359,6 +359,7 @@ Module CardRoutines
         unresponsiveCardCount = 0
         unresponsiveReaders.Add(sReadersAndCards(1, lReaderPointer))
       End If
+      Return SERIAL_NOT_VALID
     End If
 
     'return result
@@ -481,7 +482,7 @@ Public Function CheckCards() As Boolean
 
       End If
       Call DisconnectFromCard()
-      post("HOST_ADD_CARD", cardCheck & ";" & sReader)
+      If cardCheck <> SERIAL_NOT_VALID Then post("HOST_ADD_CARD", cardCheck & ";" & sReader)
     ElseIf result = 6 Then
       'This is here to cope with the Smartcom idle card thing where a response
       'other than a 6A88 is needed to be given.
@@ -1186,7 +1187,7 @@ checkResponse:
     'disconnects all cards
     For Each item In smartcardData
       If Not item.handle = vbNullChar And Len(item.handle) > 0 Then
-        If InStr(FindCardLocation(item.serial), "SmartCardRack") > 0 Then
+        If InStr(FindCardLocation(item.serial), "SmartCardRack") = 0 Then
 
 
           lngResult = SCardAPI.SCardDisconnect(CLng(item.handle), 1)

@@ -91,7 +91,7 @@ Module MessageRoutines
                             iLoopCounter += 2
                         Loop
                     Else
-                        If Not sFileName Like "[!._ 0-9A-Za-z]" And Mid(sFileName, Len(sFileName) - 3, 1) = "." Then
+                        If Not sFileName Like "*[!._ 0-9A-Za-z]*" And Mid(sFileName, Len(sFileName) - 3, 1) = "." Then
                             bValidFileName = True
                         Else
                             'make a name manually
@@ -221,7 +221,7 @@ Module MessageRoutines
                                     If smartcardData(i).serial IsNot Nothing AndAlso smartcardData(i).serial.Equals(cardSerial) Then
                                         If Not smartcardData(i).session.Equals("Idle") Then
 
-                                            Dim sessionAge As Double = (DateTime.Now.Ticks - smartcardData(i).timestamp) / 1000
+                                            Dim sessionAge As Double = (DateTime.Now.Ticks - smartcardData(i).timestamp) / 10000
                                             If sessionAge > CDbl(600000) Then
                                                 smartcardData(i).session = "Idle"
                                             Else
@@ -584,7 +584,7 @@ Module MessageRoutines
             Else
                 iCurrentStatus = 26
             End If
-
+            Exit Sub
 
         End If
 

@@ -27,11 +27,14 @@ Public Class CardWatchTests
         StopTimers()
     End Sub
 
-    <Fact>
-    Public Sub AMuteCardPutInIsReportedUnresponsive()
+    ' A mute card, and one that refuses the serial number.
+    <Theory>
+    <InlineData("# no ATR")>
+    <InlineData("atr 3B 95 13 81 01 80 73 FF 01 00 0B", "00 B0 = 69 82", "= 90 00")>
+    Public Sub AMuteCardPutInIsReportedUnresponsive(ParamArray lines() As String)
         StartWith("Reader A =")
 
-        Readers("Reader A = " & Card("mute.card", "# no ATR"))
+        Readers("Reader A = " & Card("mute.card", lines))
         LogicMain.MainFormTimerCardCheckTimer()
         StopTimers()
 

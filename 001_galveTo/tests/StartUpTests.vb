@@ -20,13 +20,24 @@ Public Class StartUpTests
         Assert.Equal({SerialA, SerialB}, Array.ConvertAll(General.smartcardData, Function(c) c.serial))
     End Sub
 
-    <Fact>
-    Public Sub ACardThatRefusesTheSerialNumberReadIsUnresponsive()
-        StandIns.Prepare("Reader A = " & Card("refusing.card", "atr 3B 95 13 81 01 80 73 FF 01 00 0B", "00 B0 = 69 82", "= 90 00"))
+    ' A card that refuses the serial number, and one that answers no command at all.
+    <Theory>
+    <InlineData("00 B0 = 69 82", "= 90 00")>
+    <InlineData()>
+    Public Sub ACardThatRefusesTheSerialNumberReadIsUnresponsive(ParamArray rules() As String)
+        StandIns.Prepare("Reader A = " & Card("refusing.card", {"atr 3B 95 13 81 01 80 73 FF 01 00 0B"}.Concat(rules).ToArray()))
         StartReaders()
 
         Assert.Equal({"HOST_CARD_UNRESPONSIVE" & vbTab & vbTab & "Reader A"}, StandIns.Posts())
         Assert.Equal(CardRoutines.SERIAL_NOT_VALID, CardRoutines.sReadersAndCards(2, 1))
         Assert.Empty(General.smartcardData)
+    End Sub
+
+    <Fact>
+    Public Sub ACardWhoseTypeReadFailsIsAddedByItsSerial()
+        StandIns.Prepare("Reader A = " & Card("a.card", "atr 3B 95 13 81 01 80 73 FF 01 00 0B", "00 B0 00 00 08 = 11 22 33 44 55 66 77 88 90 00", "00 B0 00 01 08 = 6D 00", "= 90 00"))
+        StartReaders()
+
+        Assert.Equal({"HOST_ADD_CARD" & vbTab & vbTab & "1122334455667788;Reader A"}, StandIns.Posts())
     End Sub
 End Class
