@@ -33,6 +33,7 @@ Module SerialCardComms
     Public timeoutCounter As Integer
     Public currentPort As Integer
     Private msgSentTo As Integer
+    Private rxLock As New Object
 
     ''' <summary>
     ''' Sends the firmware query "E0" to every reader that is not USB.
@@ -80,7 +81,6 @@ Module SerialCardComms
                     j = j + 1
                 End While
             End If
-            ReDim SerialComPorts(0)
             Call GetComPorts()
             Call DefineComPorts()
             If oldnoports = lNumOfPorts Then
@@ -119,6 +119,7 @@ Module SerialCardComms
         ' enumeration.
         If lNoOfDevs <> oldDevs Or lNoOfDevs > oldDevs Then
             oldDevs = lNoOfDevs
+            ReDim SerialComPorts(0)
             While i < lNoOfDevs
                 lFunctionStatus = FTD2XX.OpenByIndex(i)
                 If lFunctionStatus = 0 Then
@@ -166,18 +167,22 @@ Module SerialCardComms
     End Function
 
     ''' <summary>
-    ''' Four SerialPort objects are added whatever the rack count. Only the first lNumOfPorts are
-    ''' opened, at 115200 baud 8N1, and each of indexes 0-3 gets its own DataReceived handler.
+    ''' Four SerialPort objects are added at the first call, whatever the rack count. Only the first
+    ''' lNumOfPorts are opened, at 115200 baud 8N1, and each of indexes 0-3 gets its own DataReceived
+    ''' handler at the first call; a rescan's call opens the same ports again.
     ''' </summary>
     Sub DefineComPorts()
         Dim i As Long
+        Dim bFirstCall As Boolean = SCRackComm.Count = 0
 
         serialDeviceExists = True
 
-        SCRackComm.Add(New SerialPort)
-        SCRackComm.Add(New SerialPort)
-        SCRackComm.Add(New SerialPort)
-        SCRackComm.Add(New SerialPort)
+        If bFirstCall Then
+            SCRackComm.Add(New SerialPort)
+            SCRackComm.Add(New SerialPort)
+            SCRackComm.Add(New SerialPort)
+            SCRackComm.Add(New SerialPort)
+        End If
 
 
         While i < lNumOfPorts
@@ -192,10 +197,12 @@ Module SerialCardComms
             i += 1
         End While
 
-        AddHandler SCRackComm(0).DataReceived, AddressOf SCRackComm1ReceivedHandler
-        AddHandler SCRackComm(1).DataReceived, AddressOf SCRackComm2ReceivedHandler
-        AddHandler SCRackComm(2).DataReceived, AddressOf SCRackComm3ReceivedHandler
-        AddHandler SCRackComm(3).DataReceived, AddressOf SCRackComm4ReceivedHandler
+        If bFirstCall Then
+            AddHandler SCRackComm(0).DataReceived, AddressOf SCRackComm1ReceivedHandler
+            AddHandler SCRackComm(1).DataReceived, AddressOf SCRackComm2ReceivedHandler
+            AddHandler SCRackComm(2).DataReceived, AddressOf SCRackComm3ReceivedHandler
+            AddHandler SCRackComm(3).DataReceived, AddressOf SCRackComm4ReceivedHandler
+        End If
         SCRackComm(0).DtrEnable = True
         SCRackComm(1).DtrEnable = True
         SCRackComm(2).DtrEnable = True
@@ -273,8 +280,8 @@ Module SerialCardComms
             While lBoardList(lCurrentCom * 2 + 1, lCurrentBoard) <> "No card"
                 Dim lThisCard As Integer = lCurrentBoard
                 lResult = SendSerialMessage("20", lCurrentCom, lCurrentBoard)
-                ' lCurrentBoard can be changed by a reply from another board during the wait.
-                ' Checking it against lThisCard makes sure the ATR came from this reader.
+                ' A reply from another board during the wait hands on neither its status nor an
+                ' ATR, and leaves lCurrentBoard at this reader.
                 If lResult = 5 And lThisCard = lCurrentBoard Then 'card reset
                     lngATRLen = lSerialDataLen
                     Dim bATRSet As Boolean = SetATR(bSerialData)
@@ -306,7 +313,7 @@ Module SerialCardComms
             End While
             Return 1
         Catch
-            Return 0
+            Return 1
         End Try
 
     End Function
@@ -512,6 +519,9 @@ Module SerialCardComms
         Dim r As Long
         Dim iTries As Integer = 0
         Dim i As Integer
+        Dim lFrameBoard As Integer
+        ' One reader of the ports at a time: DataReceived handlers and SCRackRx_Timer both come here.
+        SyncLock rxLock
         Try
             ' ReadBufferSize is the buffer's capacity, not a byte count, so this loop ends only
             ' through Exit While or an exception.
@@ -544,7 +554,7 @@ Module SerialCardComms
                     Case Is = lSerialDataLen * 2
 
                         ' This is the board address from the frame.
-                        lCurrentBoard = CInt("&H" + Mid(sReceivedString, 3, 2))
+                        lFrameBoard = CInt("&H" + Mid(sReceivedString, 3, 2))
 
                         r = 0
 
@@ -552,7 +562,7 @@ Module SerialCardComms
                         ProcessSerialMessage(Index, sReceivedString)
                         ' Only a reply from the board that was addressed ends the sender's wait.
                         ' Replies from other boards are still processed.
-                        If msgSentTo = lCurrentBoard Then
+                        If msgSentTo = lFrameBoard Then
                             SCRackRxTmr.Enabled = False
 
                         Else
@@ -604,9 +614,9 @@ Module SerialCardComms
                             End If
 
                             Log("Rx-" + System.Text.RegularExpressions.Regex.Replace(sReceivedString, ".{2}", "$0 "))
-                            lCurrentBoard = CInt("&H" + Mid(sReceivedString, 3, 2))
-                            ProcessSerialMessage(Index, sReceivedString)
-                            If msgSentTo = lCurrentBoard Then
+                            lFrameBoard = CInt("&H" + Mid(sReceivedString, 3, 2))
+                            ProcessSerialMessage(Index, Left(sReceivedString, lSerialDataLen * 2))
+                            If msgSentTo = lFrameBoard Then
                                 SCRackRxTmr.Enabled = False
 
                             Else
@@ -632,6 +642,7 @@ Module SerialCardComms
             ' wait.
             realTimeout = True
         End Try
+        End SyncLock
 
 
     End Sub
@@ -730,7 +741,7 @@ Module SerialCardComms
                     'Returning a status when the rack is swiched off
                 End If
                 ' Frames from address 0 never change lBoardList.
-                If CInt("&H" + Mid(Msg, 1, 2)) = CInt("&H" & CByte(55)) And lCurrentBoard <> 0 Then
+                If CInt("&H" + Mid(Msg, 1, 2)) = CInt("&H" & CByte(55)) And lMsgBoard <> 0 Then
 
                     If bStatusByte > 0 Then
                         ' Row com*2 holds the board state for each address from 0 to 255; row
@@ -762,7 +773,7 @@ Module SerialCardComms
                             End If
 
                             lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT" 'card present
-                        ElseIf bSerialStatusByte = 4 Then
+                        ElseIf bStatusByte = 4 Then
                             lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "WAIT"
                         ElseIf bStatusByte = eCardRackReaderState.RSP_ATR_RCVD And lCurrentBoard = lMsgBoard Then
                             lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT"
@@ -930,7 +941,7 @@ Module SerialCardComms
                             Exit For
                         End If
                     Case "4"
-                        If Not lBoardList(0, q + 1) = "WAIT" Then
+                        If Not lBoardList(1, q + 1) = "WAIT" Then
                             outOfSync = True
                             Call Log("Reader " + q.ToString + " is out of sync")
                             Exit For

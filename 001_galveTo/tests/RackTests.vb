@@ -1,5 +1,6 @@
 Public Class RackTests
     Private Const Reader1 As String = "PritaFen-SmartCardRack 0:Reader 1"
+    Private Const Reader2 As String = "PritaFen-SmartCardRack 0:Reader 2"
     Private Const Reader3 As String = "PritaFen-SmartCardRack 0:Reader 3"
 
     Private Function Frame(ByVal sHex As String) As Byte()
@@ -36,7 +37,7 @@ Public Class RackTests
         ' 55 AB 00 00: the header alone sums to 0x100, so the checksum byte is 00.
         Prepare()
         OpenRack("171 =")
-        Assert.Equal(1, SerialCardComms.SendSerialMessage("00", 0, 171))
+        Assert.Equal(1, SerialCardComms.Serial_GetStatus("PritaFen-SmartCardRack 0:Reader 171"))
         Assert.Equal("HIT", SerialCardComms.lBoardList(0, 171))
         Assert.Equal("No card", SerialCardComms.lBoardList(1, 171))
     End Sub
@@ -46,6 +47,8 @@ Public Class RackTests
         Prepare()
         OpenRack("1 = " & RackCard())
         UnwatchedPort()
+        ' Board 1 is polled, as Serial_GetStatus does.
+        SerialCardComms.lCurrentBoard = 1
         SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA"), 0, 5)
         Threading.Thread.Sleep(500)
         Dim firstRead(2) As Byte
@@ -71,6 +74,45 @@ Public Class RackTests
         Assert.Equal(2, SerialCardComms.Serial_GetStatus(Reader1))
         Assert.Equal("No card", SerialCardComms.lBoardList(1, 2))
         Assert.Equal("HIT", SerialCardComms.lBoardList(1, 1))
+
+        ' Board 2's reply comes after board 1's: the status and board stay board 1's.
+        SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA 55 02 00 00 A9"), 0, 10)
+        Threading.Thread.Sleep(500)
+        SerialCardComms.CardRackMsgIncoming(0)
+        Assert.Equal(2, SerialCardComms.bSerialStatusByte)
+        Assert.Equal(1, SerialCardComms.lCurrentBoard)
+    End Sub
+
+    <Fact>
+    Public Sub TheRackListIsComparedWithoutTheReplyThatFollowsIt()
+        Prepare()
+        OpenRack("1 = " & RackCard(), "2 =")
+        SerialCardComms.Serial_GetStatus(Reader1)
+        SerialCardComms.Serial_GetStatus(Reader2)
+        Rack({"1 = c.card"})
+        Assert.Equal(0, SerialCardComms.Serial_GetStatus(Reader2))
+        UnwatchedPort()
+        ' The C0 ping's list and board 1's status come in one read.
+        SerialCardComms.SCRackComm(0).Write(Frame("55 00 00 C0 EB 55 01 00 00 AA"), 0, 10)
+        Threading.Thread.Sleep(500)
+
+        SerialCardComms.CardRackMsgIncoming(0)
+
+        Assert.False(SerialCardComms.bOutOfSync)
+    End Sub
+
+    <Fact>
+    Public Sub AReaderWaitingOnItsCardIsInSyncWithTheRackList()
+        Prepare()
+        OpenRack("1 = " & RackCard())
+        SerialCardComms.Serial_GetStatus(Reader1)
+
+        ' Board 1 answers status 4, then the rack lists it in state 4.
+        SerialCardComms.ProcessSerialMessage(0, "55010004A6")
+        SerialCardComms.ProcessSerialMessage(0, "550001C514D1")
+
+        Assert.Equal("WAIT", SerialCardComms.lBoardList(1, 1))
+        Assert.False(SerialCardComms.bOutOfSync)
     End Sub
 
     <Fact>
@@ -122,5 +164,19 @@ Public Class RackTests
         Assert.Equal({RackPort, RackPort.Replace("rack0", "rack1")}, SerialCardComms.SerialComPorts)
         Assert.True(SerialCardComms.SCRackComm(1).IsOpen)
         Assert.Contains("Searching for new serial readers", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub ARescanFindingTheSameRackKeepsItsPortOpenAndTheReaders()
+        Prepare()
+        OpenRack("1 =")
+
+        SerialCardComms.CheckForNewSerialDevices()
+        StopTimers()
+
+        Assert.Equal({RackPort}, SerialCardComms.SerialComPorts)
+        Assert.True(SerialCardComms.SCRackComm(0).IsOpen)
+        Assert.Equal(4, SerialCardComms.SCRackComm.Count)
+        Assert.DoesNotContain("Number of detected card readers", LogText())
     End Sub
 End Class

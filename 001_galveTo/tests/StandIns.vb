@@ -47,6 +47,7 @@ Module StandIns
         SerialCardComms.lNumOfPorts = 0
         ReDim SerialCardComms.SerialComPorts(0)
         SerialCardComms.unresponsiveReaders.Clear()
+        SerialCardComms.bOutOfSync = False
         If pingTmr IsNot Nothing Then StopTimers()
         Timers.createTimers()
         StopTimers()
