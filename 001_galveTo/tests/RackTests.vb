@@ -24,9 +24,9 @@ Public Class RackTests
         OpenRack("1 = " & RackCard(), "2 =", "3 = " & Card("mute.card", "# no ATR"))
         StartReaders()
 
-        Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 1" & vbLf, LogText())
-        Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 2" & vbLf, LogText())
-        Assert.Contains(vbTab & "PritaFen-SmartCardRack 0:Reader 3" & vbLf, LogText())
+        Assert.Contains(vbTab & Reader1 & vbLf, LogText())
+        Assert.Contains(vbTab & Reader2 & vbLf, LogText())
+        Assert.Contains(vbTab & Reader3 & vbLf, LogText())
         Assert.Equal({"HOST_ADD_CARD" & vbTab & vbTab & "11223344556677880102030405060708;Reader A",
                       "HOST_ADD_CARD" & vbTab & vbTab & "C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8;" & Reader1,
                       "HOST_CARD_UNRESPONSIVE" & vbTab & vbTab & Reader3}, Posts())
@@ -37,7 +37,7 @@ Public Class RackTests
         ' 55 AB 00 00: the header alone sums to 0x100, so the checksum byte is 00.
         Prepare()
         OpenRack("171 =")
-        Assert.Equal(1, SerialCardComms.Serial_GetStatus("PritaFen-SmartCardRack 0:Reader 171"))
+        Assert.Equal(1, SerialCardComms.Serial_GetStatus(SerialCardComms.CreateSerialReaderString(0, 171)))
         Assert.Equal("HIT", SerialCardComms.lBoardList(0, 171))
         Assert.Equal("No card", SerialCardComms.lBoardList(1, 171))
     End Sub
@@ -136,7 +136,7 @@ Public Class RackTests
         StopTimers()
 
         Assert.False(SerialCardComms.bOutOfSync)
-        Assert.Equal(Post("HOST_ADD_CARD", "", "C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8;PritaFen-SmartCardRack 0:Reader 2"), Posts().Last())
+        Assert.Equal(Post("HOST_ADD_CARD", "", "C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8;" & Reader2), Posts().Last())
     End Sub
 
     <Fact>
