@@ -1040,7 +1040,7 @@ Public Function CheckCards() As Boolean
     If abyCommand(1) = &HB0 Then
       prevMsg = abyCommand
     End If
-    lOpenMessageReq = ModifyADPUReq(abyCommand)
+    lOpenMessageReq = ModifyAPDUReq(abyCommand)
     If lOpenMessageReq > 0 Then commandLength = lOpenMessageReq
     ''sends it to scardlib when there is a command to be sent
     lngResultBuffer = 255
@@ -1048,7 +1048,7 @@ Public Function CheckCards() As Boolean
     If ReaderIsUSB(sReadersAndCards(1, lReaderPointer)) Then
 
       pioSendPci.dwProtocol = CType(SCardAPI.SCARD_PROTOCOL_T0, Long)
-      pioSendPci.dbPciLength = Len(pioSendPci)
+      pioSendPci.cbPciLength = Len(pioSendPci)
       'transmit command to the card.
       lngResult = SCardTransmit(lngCard, pioSendPci, abyCommand(0), commandLength, pioSendPci, abyRecvBuffer(0), lngResultBuffer)
       EvaluateResult("SCardTransmit", lngResult)
@@ -1224,17 +1224,17 @@ checkResponse:
 
     End Function
 
-  Function ModifyADPUReq(ByVal adpu_req() As Byte) As Integer
+  Function ModifyAPDUReq(ByVal apdu_req() As Byte) As Integer
 
-    ModifyADPUReq = 0
+    ModifyAPDUReq = 0
 
-    Select Case adpu_req(0)
+    Select Case apdu_req(0)
 
       Case &H0
-        Select Case adpu_req(1)
+        Select Case apdu_req(1)
           Case &H86
             'Closing read.
-            ModifyADPUReq = CType(adpu_req(4), Integer) + 5
+            ModifyAPDUReq = CType(apdu_req(4), Integer) + 5
           Case &H88
             'Reopening - length is always 21 regardless of previous opening message.
             Return 21
@@ -1245,22 +1245,22 @@ checkResponse:
 
       Case &HC
 
-        Select Case adpu_req(1)
+        Select Case apdu_req(1)
 
           Case &HB0 'Serial number.
-            ModifyADPUReq = CType(adpu_req(9), Integer) + 10
+            ModifyAPDUReq = CType(apdu_req(9), Integer) + 10
 
           Case &HD6
 
-            Select Case adpu_req(6)
+            Select Case apdu_req(6)
 
               Case &H81 'Text of messages to driver
 
-                ModifyADPUReq = CType(adpu_req(7), Integer) + 14
+                ModifyAPDUReq = CType(apdu_req(7), Integer) + 14
 
               Case Else 'All other messages apart from serial number which has no data.
 
-                ModifyADPUReq = CType(adpu_req(6), Integer) + 13
+                ModifyAPDUReq = CType(apdu_req(6), Integer) + 13
 
             End Select
 
@@ -1269,10 +1269,10 @@ checkResponse:
         End Select
 
       Case Else
-        ModifyADPUReq = 0
+        ModifyAPDUReq = 0
     End Select
 
-    Return ModifyADPUReq
+    Return ModifyAPDUReq
 
   End Function
 

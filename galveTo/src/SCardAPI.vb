@@ -19,12 +19,12 @@ Module SCardAPI
 
 #Region " General Smart Card Structures "
     ''' <summary>
-    ''' dwProtocol takes one of the SCARD_PROTOCOL_* values and dbPciLength the byte size of the
+    ''' dwProtocol takes one of the SCARD_PROTOCOL_* values and cbPciLength the byte size of the
     ''' header.
     ''' </summary>
     Public Structure SCARD_IO_REQUEST
         Public dwProtocol As Integer
-        Public dbPciLength As Integer
+        Public cbPciLength As Integer
     End Structure
 #End Region
 
@@ -361,7 +361,7 @@ Module SCardAPI
     Public Declare Function SCardGetAttrib Lib "winscard.dll" (ByVal hCard As Long, ByVal dwAttrId As Long, ByRef pbAttr As Byte, ByRef pcbAttrLen As Long) As Long
     Public Declare Function SCardSetAttrib Lib "winscard.dll" (ByVal hCard As Long, ByVal dwAttrId As Long, ByRef pbAttr As Byte, ByVal cbAttrLen As Long) As Long
     Public Declare Function SCardListReaderGroupsA Lib "winscard.dll" (ByVal hContext As Long, ByRef mszGroups As String, ByRef pcchGroups As Long) As Long
-    Public Declare Function SCardListReadersA Lib "winscard.dll" (ByVal SCARDCONTEXT As Integer, ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchrweaders As Integer) As Integer
+    Public Declare Function SCardListReadersA Lib "winscard.dll" (ByVal hContext As Integer, ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchReaders As Integer) As Integer
     Public Declare Function SCardListCardsA Lib "winscard.dll" (ByVal hContext As Long, ByRef pbAtr As Byte, ByRef rgguidInterfaces As GUID, ByVal cguidInterfaceCount As Long, ByRef mszCards As String, ByRef pcchCards As Long) As Long
     ''' <summary>
     ''' Same entry point as SCardListCardsA, but the ATR and interface arguments are passed by
@@ -378,7 +378,7 @@ Module SCardAPI
     Public Declare Function SCardGetCardTypeProviderNameA Lib "winscard.dll" (ByVal hContext As Long, ByRef szCardName As String, ByVal dwProviderId As Long, ByRef szProvider As String, ByRef pcchProvider As Long) As Long
     Public Declare Function SCardIntroduceReaderGroupA Lib "winscard.dll" (ByVal hContext As Long, ByRef szGroupName As String) As Long
     Public Declare Function SCardForgetReaderGroupA Lib "winscard.dll" (ByVal hContext As Long, ByRef szGroupName As String) As Long
-    Public Declare Function SCardIntroduceReaderA Lib "winscard.dll" (ByVal hContext As Long, ByRef szReadeName As String, ByRef szDeviceName As String) As Long
+    Public Declare Function SCardIntroduceReaderA Lib "winscard.dll" (ByVal hContext As Long, ByRef szReaderName As String, ByRef szDeviceName As String) As Long
     Public Declare Function SCardForgetReaderA Lib "winscard.dll" (ByVal hContext As Long, ByRef szReaderName As String) As Long
     Public Declare Function SCardAddReaderToGroupA Lib "winscard.dll" (ByVal hContext As Long, ByRef szReaderName As String, ByRef szGroupName As String) As Long
     Public Declare Function SCardRemoveReaderFromGroupA Lib "winscard.dll" (ByVal hContext As Long, ByRef szReaderName As String, ByRef szGroupName As String) As Long
@@ -389,8 +389,8 @@ Module SCardAPI
     Public Declare Function SCardLocateCardsA Lib "winscard.dll" (ByVal hContext As Long, ByRef mszCards As String, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Long) As Long
     Public Declare Function SCardGetStatusChangeA Lib "winscard.dll" (ByVal hContext As Integer, ByVal dwTimeout As Integer, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
     Public Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szReader As String, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByRef phCard As Integer, ByRef pdwActiveProtocol As Integer) As Integer
-    Public Declare Function SCardStatusA Lib "winscard.dll" (ByVal hCard As Integer, ByVal mszReaderNames As String, ByRef pcchrweaderLen As Integer, ByRef pdwState As Integer, ByRef pdwProtocol As Integer, ByRef pbAtr As Byte, ByRef pcbAtrLen As Integer) As Integer
-    Public Declare Function FormatMessageA Lib "kernel32" (ByVal dwFlags As Integer, ByVal lpSources As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
+    Public Declare Function SCardStatusA Lib "winscard.dll" (ByVal hCard As Integer, ByVal mszReaderNames As String, ByRef pcchReaderLen As Integer, ByRef pdwState As Integer, ByRef pdwProtocol As Integer, ByRef pbAtr As Byte, ByRef pcbAtrLen As Integer) As Integer
+    Public Declare Function FormatMessageA Lib "kernel32" (ByVal dwFlags As Integer, ByVal lpSource As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
 
 #End Region
 

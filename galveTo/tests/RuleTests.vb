@@ -13,9 +13,9 @@ Public Class RuleTests
     <InlineData("0C D6 00 00 00 00 81 07", 21)>
     <InlineData("0C D6 00 00 00 00 04 00", 17)>
     <InlineData("00 A4 02 0C 02", 0)>
-    Public Sub ModifyADPUReqGivesTheLengthToSend(ByVal sApdu As String, ByVal iLength As Integer)
+    Public Sub ModifyAPDUReqGivesTheLengthToSend(ByVal sApdu As String, ByVal iLength As Integer)
         Dim apdu(261) As Byte
         General.HexStringToByteArray(sApdu).CopyTo(apdu, 0)
-        Assert.Equal(iLength, CardRoutines.ModifyADPUReq(apdu))
+        Assert.Equal(iLength, CardRoutines.ModifyAPDUReq(apdu))
     End Sub
 End Class

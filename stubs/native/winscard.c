@@ -42,7 +42,7 @@ typedef struct {
 
 typedef struct {
     int32_t dwProtocol;
-    int32_t dbPciLength;
+    int32_t cbPciLength;
 } SCARD_IO_REQUEST;
 
 struct handle {
