@@ -96,7 +96,7 @@ Module CardRoutines
 
     SCardReleaseContext(lngContext)
     lngContext = Nothing
-    lngResult = SCardEstablishContext(2, Nothing, Nothing, lngContext)
+    lngResult = SCardEstablishContext(SCARD_SCOPE_SYSTEM, Nothing, Nothing, lngContext)
     EvaluateResult("SCardEstablishContext", lngResult)
     'turn off serial detection timer.
     Timers.serialDetectionTmr.Enabled = False
@@ -244,12 +244,12 @@ Module CardRoutines
 
     ' get length of buffer needed to receive mstring of readers
     If lngResult = 0 Then
-      lngResult = SCardListReadersA(lngContext, "SCard$DefaultReaders" & vbNullChar & vbNullChar, strReaderStr, lngReadersLen)
+      lngResult = SCardListReadersA(lngContext, SCARD_DEFAULT_READERS, strReaderStr, lngReadersLen)
       'allocate string buffer
       strReaderStr = New String(vbNullChar, lngReadersLen)
 
       'get mstring of readers
-      lngResult = SCardListReadersA(lngContext, "SCard$DefaultReaders" & vbNullChar & vbNullChar, strReaderStr, lngReadersLen)
+      lngResult = SCardListReadersA(lngContext, SCARD_DEFAULT_READERS, strReaderStr, lngReadersLen)
     End If
 
     'If not a start up just gather any extra ports that have been added.  Otherwise list all ports and readers.
@@ -382,7 +382,7 @@ Module CardRoutines
     'check for any cards already open
     For i = 0 To smartcardData.Length - 1
       If Not (smartcardData(i).handle Is vbNullChar) And Len(smartcardData(i).handle) > 0 Then
-        lngResult = SCardAPI.SCardDisconnect(CLng(smartcardData(i).handle), 1)
+        lngResult = SCardAPI.SCardDisconnect(CLng(smartcardData(i).handle), SCARD_RESET_CARD)
         If lngResult = 0 Then
           EvaluateResult("SCardDisconnect", lngResult)
         End If
@@ -588,7 +588,7 @@ Public Function CheckCards() As Boolean
     If strCurrentReader.Length > 0 And ReaderIsUSB(sReadersAndCards(1, lReaderPointer)) Then
       Log("Card reader is USB. ")
 
-      lngResult = SCardEstablishContext(2, Nothing, Nothing, lngContext)
+      lngResult = SCardEstablishContext(SCARD_SCOPE_SYSTEM, Nothing, Nothing, lngContext)
       EvaluateResult("SCardEstablishContext", lngResult)
 
       strCurrentReader = sReadersAndCards(1, lReaderPointer)
@@ -636,13 +636,13 @@ Public Function CheckCards() As Boolean
       lngCard = 0
       lngActiveProtocol = 0
 
-      lngResult = SCardConnectA(lngContext, strCurrentReader, 1, &H1, lngCard, lngActiveProtocol)
+      lngResult = SCardConnectA(lngContext, strCurrentReader, SCARD_SHARE_EXCLUSIVE, SCARD_PROTOCOL_T0, lngCard, lngActiveProtocol)
       EvaluateResult("SCardConnectA", lngResult)
 
       If lngResult = 0 Then
-        If &H1 = lngActiveProtocol Then
+        If SCARD_PROTOCOL_T0 = lngActiveProtocol Then
           Log("Protocol : T0")
-        ElseIf &H2 = lngActiveProtocol Then
+        ElseIf SCARD_PROTOCOL_T1 = lngActiveProtocol Then
           Log("Protocol : T1")
         Else
           Log("Protocol : UNKNOWN")
@@ -819,7 +819,7 @@ Public Function CheckCards() As Boolean
         EvaluateResult("SCardCancel", lngResult)
 
         'disconnext from current toolkit card
-        lngResult = SCardAPI.SCardDisconnect(lngCard, 1)
+        lngResult = SCardAPI.SCardDisconnect(lngCard, SCARD_RESET_CARD)
         EvaluateResult("SCardDisconnect", lngResult)
 
       Else
@@ -1085,7 +1085,7 @@ repeatComms:
 checkResponse:
         Select Case lngResult
 
-          Case Is = 5
+          Case Is = eCardRackReaderState.RSP_ATR_RCVD
             lngResult = 0
             sOpenMessage = ""
             lngResultBuffer = lSerialDataLen
@@ -1094,7 +1094,7 @@ checkResponse:
               abyRecvBuffer(i) = bSerialData(i)
             Next
 
-          Case Is > 6
+          Case Is > eCardRackReaderState.RSP_MSG_ACC
             sendMessageAttempt = sendMessageAttempt + 1
             If sendMessageAttempt < 2 Then
               GoTo repeatComms
@@ -1104,7 +1104,7 @@ checkResponse:
             ' if no response from card then report system error
             If lBoardList(lCurrentCom * 2, lCurrentBoard) = "HIT" Then
               LogRoutines.Log("Polling Master Error")
-              lngResult = 5
+              lngResult = eCardRackReaderState.RSP_ATR_RCVD
               GoTo checkResponse
             End If
         End Select
@@ -1190,7 +1190,7 @@ checkResponse:
         If InStr(FindCardLocation(item.serial), "SmartCardRack") = 0 Then
 
 
-          lngResult = SCardAPI.SCardDisconnect(CLng(item.handle), 1)
+          lngResult = SCardAPI.SCardDisconnect(CLng(item.handle), SCARD_RESET_CARD)
           EvaluateResult("SCardDisconnect", lngResult)
 
         End If

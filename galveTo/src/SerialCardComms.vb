@@ -282,17 +282,17 @@ Module SerialCardComms
                 lResult = SendSerialMessage("20", lCurrentCom, lCurrentBoard)
                 ' A reply from another board during the wait hands on neither its status nor an
                 ' ATR, and leaves lCurrentBoard at this reader.
-                If lResult = 5 And lThisCard = lCurrentBoard Then 'card reset
+                If lResult = eCardRackReaderState.RSP_ATR_RCVD And lThisCard = lCurrentBoard Then 'card reset
                     lngATRLen = lSerialDataLen
                     Dim bATRSet As Boolean = SetATR(bSerialData)
                     If Not bATRSet Then
-                        lResult = 3
+                        lResult = eCardRackReaderState.CARD_UNRESPONSIVE
                     Else
                         lSerialATRsReceived += 1
                         Return 0
                     End If
                 End If
-                If lResult = 3 Then
+                If lResult = eCardRackReaderState.CARD_UNRESPONSIVE Then
                     'card unresponsive - try resetting again a couple of times
                     Log("Serial card reset failed")
                     lTries += 1
@@ -489,7 +489,7 @@ Module SerialCardComms
 
 
             ' Status 6 gets one more wait of up to 15 s before the status is returned.
-            If bSerialStatusByte = 6 Then
+            If bSerialStatusByte = eCardRackReaderState.RSP_MSG_ACC Then
                 cardIsAuthenticating = True
                 SCRackRxTmr.Interval = 15000
                 SCRackRxTmr.Enabled = True
@@ -720,7 +720,7 @@ Module SerialCardComms
             Else
                 If checkingFirmware Then
                     ' During the firmware check every reply counts as status 5.
-                    bStatusByte = 5
+                    bStatusByte = eCardRackReaderState.RSP_ATR_RCVD
                 Else
                     bStatusByte = CByte("&H" + Mid(Msg, 7, 2))
                     ' A C5 status carries a per-reader state list, which is checked against
