@@ -92,7 +92,7 @@ Module CardRoutines
 
     cardReaderStart = True
     Dim query As New System.Management.ManagementObjectSearcher("root\cimv2", "SELECT * FROM Win32_PnPEntity WHERE ClassGuid = '{50DD5230-BA8A-11D1-BF5D-0000F805F530}'")
-    numberOfReaders = CType(query.Get().Count.ToString, Integer)
+    numberOfReaders = query.Get().Count
 
     SCardReleaseContext(lngContext)
     lngContext = Nothing
@@ -652,13 +652,13 @@ Public Function CheckCards() As Boolean
           'most likely a sleeping card
         ElseIf &H80100069 = lngResult Then
           Log("No card in card reader")
-        ElseIf CType(&H8010000F, Long) = lngResult Then
+        ElseIf &H8010000F = lngResult Then
           Log("Another application has exclusive access to this card.")
           Log("Close any active processes that may be using the card")
           Log("Current protocol: " & lngActiveProtocol)
           ConnectToCard = -2146435057
           Exit Function
-        ElseIf CType(&H80100002, Long) = lngResult Then
+        ElseIf &H80100002 = lngResult Then
           Log("The action was cancelled by an SCardCancel request...")
           ConnectToCard = -2146435070
           Exit Function
@@ -721,9 +721,7 @@ Public Function CheckCards() As Boolean
 
       ConnectToCard = lngResult
     Else
-          Dim test As Boolean
-          test = SerialCardComms.CheckSerialCardIsPresent(sReadersAndCards(1, lReaderPointer))
-          If test = True Then
+          If SerialCardComms.CheckSerialCardIsPresent(sReadersAndCards(1, lReaderPointer)) Then
               dwReturn = ConnectToSerialCardReader(sReadersAndCards(1, lReaderPointer))
               ConnectToCard = dwReturn
           Else
@@ -868,7 +866,6 @@ Public Function CheckCards() As Boolean
     If lngResult = 0 Then
       Log(strOut & "PASS")
     Else
-      Dim xx As Long = &H80100014
       Log(strOut & "FAIL")
       strHex = Hex(lngResult)
       lngHex = Len(strHex)
@@ -1047,7 +1044,7 @@ Public Function CheckCards() As Boolean
 
     If ReaderIsUSB(sReadersAndCards(1, lReaderPointer)) Then
 
-      pioSendPci.dwProtocol = CType(SCardAPI.SCARD_PROTOCOL_T0, Long)
+      pioSendPci.dwProtocol = SCardAPI.SCARD_PROTOCOL_T0
       pioSendPci.cbPciLength = Len(pioSendPci)
       'transmit command to the card.
       lngResult = SCardTransmit(lngCard, pioSendPci, abyCommand(0), commandLength, pioSendPci, abyRecvBuffer(0), lngResultBuffer)
@@ -1114,7 +1111,7 @@ checkResponse:
 
     If lngResult = 0 Then
       Try
-        Dim sStatus As String = Hex(CType(abyRecvBuffer(lngResultBuffer - 2), Long) * CType(256, Long) + CType(abyRecvBuffer(lngResultBuffer - 1), Long)).ToString()
+        Dim sStatus As String = Hex(CType(abyRecvBuffer(lngResultBuffer - 2), Long) * 256 + abyRecvBuffer(lngResultBuffer - 1))
 
         Select Case True
 
@@ -1139,7 +1136,7 @@ checkResponse:
           Case sStatus.StartsWith("6C")
             'Needed to reopen card
             abyCommand(4) = CType("&H" & sStatus.Substring(2, 2), Byte)
-            Return (lGetCardResponse(BytesToString(abyCommand, CType(5, Long)), sCardResponse))
+            Return (lGetCardResponse(BytesToString(abyCommand, 5), sCardResponse))
           Case Else 'Indicates timeout.
             Return -2146435041
 
@@ -1234,7 +1231,7 @@ checkResponse:
         Select Case apdu_req(1)
           Case &H86
             'Closing read.
-            ModifyAPDUReq = CType(apdu_req(4), Integer) + 5
+            ModifyAPDUReq = apdu_req(4) + 5
           Case &H88
             'Reopening - length is always 21 regardless of previous opening message.
             Return 21
@@ -1248,7 +1245,7 @@ checkResponse:
         Select Case apdu_req(1)
 
           Case &HB0 'Serial number.
-            ModifyAPDUReq = CType(apdu_req(9), Integer) + 10
+            ModifyAPDUReq = apdu_req(9) + 10
 
           Case &HD6
 
@@ -1256,11 +1253,11 @@ checkResponse:
 
               Case &H81 'Text of messages to driver
 
-                ModifyAPDUReq = CType(apdu_req(7), Integer) + 14
+                ModifyAPDUReq = apdu_req(7) + 14
 
               Case Else 'All other messages apart from serial number which has no data.
 
-                ModifyAPDUReq = CType(apdu_req(6), Integer) + 13
+                ModifyAPDUReq = apdu_req(6) + 13
 
             End Select
 

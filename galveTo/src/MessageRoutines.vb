@@ -222,7 +222,7 @@ Module MessageRoutines
                                         If Not smartcardData(i).session.Equals("Idle") Then
 
                                             Dim sessionAge As Double = (DateTime.Now.Ticks - smartcardData(i).timestamp) / 10000
-                                            If sessionAge > CDbl(600000) Then
+                                            If sessionAge > 600000 Then
                                                 smartcardData(i).session = "Idle"
                                             Else
                                                 General.CloseSession(currentSession)
@@ -315,9 +315,7 @@ Module MessageRoutines
                     If cardSerial = Nothing Then
 
                         LogRoutines.Log("No card is associated with this session")
-                        Dim url1 As String = "HOST_MULTI_PLEASE_ERROR"
-                        Dim data1 As String = ""
-                        HttpRoutines.post(url1, data1)
+                        HttpRoutines.post("HOST_MULTI_PLEASE_ERROR", "")
                         Exit Sub
                     End If
 
@@ -490,9 +488,7 @@ Module MessageRoutines
 
                     If cardSerial = Nothing Then
                         LogRoutines.Log("No card is associated with this session")
-                        Dim url1 As String = "HOST_MULTI_PLEASE_ERROR"
-                        Dim data1 As String = ""
-                        HttpRoutines.post(url1, data1)
+                        HttpRoutines.post("HOST_MULTI_PLEASE_ERROR", "")
                         Exit Sub
                     End If
 
@@ -613,9 +609,7 @@ Module MessageRoutines
                 sTxMessage = Mid(sTxMessage, 4, Len(sTxMessage) - 4)
             End If
 
-            Dim url As String = "HOST_MULTI_RESPONSE"
-            Dim data As String = sTxMessage
-            HttpRoutines.post(url, data)
+            HttpRoutines.post("HOST_MULTI_RESPONSE", sTxMessage)
         End If
 
     End Sub

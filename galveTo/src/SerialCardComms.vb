@@ -444,9 +444,8 @@ Module SerialCardComms
             Else
                 iByteCount = bByteList.Count
             End If
-            ' "&H" & "55" converts to the byte 0x55 (85), the frame start that the receive side
-            ' checks for at 506 and 633.
-            bByteList.Insert(0, ("&H" & CByte(55)))
+            ' 0x55 is the frame start that the receive side checks for.
+            bByteList.Insert(0, &H55)
             bByteList.Insert(1, CByte(lBoardIndex))
             ' The length byte is one less than the payload count, so a single-byte command such as
             ' "00" sends length 0.
@@ -706,7 +705,7 @@ Module SerialCardComms
                     bList.Add(Convert.ToUInt32(s, 16))
 
                 Next
-                If bList(4) = "&H81" And bList(5) = "&H81" And bList(6) = "&H8B" Then
+                If bList(4) = &H81 And bList(5) = &H81 And bList(6) = &H8B Then
                     For a As Integer = 0 To 3
                         bList.RemoveAt(0)
                     Next
@@ -725,7 +724,7 @@ Module SerialCardComms
                     bStatusByte = CByte("&H" + Mid(Msg, 7, 2))
                     ' A C5 status carries a per-reader state list, which is checked against
                     ' lBoardList.
-                    If bStatusByte = "&HC5" Then
+                    If bStatusByte = &HC5 Then
                         Call compareCards(Msg)
 
                     End If
@@ -741,7 +740,7 @@ Module SerialCardComms
                     'Returning a status when the rack is swiched off
                 End If
                 ' Frames from address 0 never change lBoardList.
-                If CInt("&H" + Mid(Msg, 1, 2)) = CInt("&H" & CByte(55)) And lMsgBoard <> 0 Then
+                If CInt("&H" + Mid(Msg, 1, 2)) = &H55 And lMsgBoard <> 0 Then
 
                     If bStatusByte > 0 Then
                         ' Row com*2 holds the board state for each address from 0 to 255; row
@@ -787,7 +786,7 @@ Module SerialCardComms
                             Next
                             ' An ATR starting 6F 16 is handled as an unresponsive card and
                             ' reported once.
-                            If bSerialData(0) = "&H6F" And bSerialData(1) = "&H16" Then
+                            If bSerialData(0) = &H6F And bSerialData(1) = &H16 Then
                                 bSerialStatusByte = 7
 
 
@@ -812,7 +811,6 @@ Module SerialCardComms
                         End If
                     Else
                         If lBoardList(lCurrentCom * 2, lMsgBoard) = "HIT" Then
-                            Dim q As Integer = 0
                             lBoardList(lCurrentCom * 2, lMsgBoard) = "MISS"
                             Log("Polling Master Error 1")
                         End If
