@@ -82,7 +82,6 @@ Module CardRoutines
     Dim lngLoop As Integer
     Dim sCardSerial As String
     Dim blnNone As Boolean
-    Dim strMessageText As String
 
     'sets up processes for reading cards
 
@@ -237,7 +236,6 @@ Module CardRoutines
     Dim strReaderStr As String = vbNullChar
     Dim lngReadersLen As Long
     Dim lngResult As Long
-    Dim i As Integer
     Dim strTemp As String
     Dim lCOM As Integer
     Dim lLoop As Integer
@@ -807,7 +805,6 @@ Public Function CheckCards() As Boolean
 
   Sub DisconnectFromCard()
 
-    Dim i As Integer
 
     Try
 
@@ -1012,7 +1009,6 @@ Public Function CheckCards() As Boolean
 
   Function lGetCardResponse(ByVal sMessageToCard As String, ByRef sCardResponse As String) As Long
 
-    Dim command As String
     Dim commandLength As Long
     Dim i As Long
     Dim longByte As Long
@@ -1176,7 +1172,6 @@ checkResponse:
 
   Public Sub StopAllCardComms()
 
-    Dim X As Integer
 
     'releases handle to all cards.
     lngResult = SCardCancel(lngContext)

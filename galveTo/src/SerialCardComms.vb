@@ -106,7 +106,6 @@ Module SerialCardComms
         Dim lFunctionStatus As Long
         Dim lNoOfDevs As Long
         Dim i As Long
-        Dim lDevIndex As Long
         Dim strDescription As String = ""
         Dim strSerial As String = ""
         Dim strCurrentSerial As String = ""
@@ -422,7 +421,6 @@ Module SerialCardComms
     Function SendSerialMessage(ByVal sHexMessage As String, ByVal lport As Long, ByVal lBoardIndex As Long) As Byte
         Dim bTx() As Byte
         Dim i As Long
-        Dim lBytesSent As Long
         Dim iByteCount As Integer
         Dim lChkSum As Long
         Dim sTxMessage As String
@@ -510,10 +508,7 @@ Module SerialCardComms
         ' ConnectToSerialCardReader reads is set only in ProcessSerialMessage.
         Static lSerialDataLen As Long
         Dim sHexInput As String
-        Dim logString As String
-        Dim timeoutTimeOld As Integer
         Dim j As Integer = 1
-        Dim timeoutTime As Integer
         Dim bByteList As New List(Of Byte)
         Dim r As Long
         Dim iTries As Integer = 0
@@ -671,26 +666,12 @@ Module SerialCardComms
     Sub ProcessSerialMessage(ByVal lport As Integer, ByVal Msg As String)
         System.Threading.ThreadPool.SetMinThreads(2, 4)
 
-        Dim lByteCount As Long
         Dim sInput As String
         Dim lMsgBoard As Integer
         Dim Index As Integer
         Dim arr1 As Byte()
         Dim bStatusByte As Byte
-        Dim bCmdType As Byte
-        Dim bytes() As Byte
         Dim bList As New List(Of Byte)
-        Dim byteCommand As Byte
-        Dim byteAddr As Byte
-        Dim byteLength As Byte
-        Dim byte1 As Byte
-        Dim byte2 As Byte
-        Dim reg As List(Of Byte)
-        Dim bandID As String
-        Dim byteCardId As Byte
-        Dim bandList As String
-        Dim commandString As String
-        Dim bankBytes As Byte()
         Try
             lMsgBoard = CByte("&H" + Mid(Msg, 3, 2))
             Index = lMsgBoard
@@ -894,7 +875,6 @@ Module SerialCardComms
     Sub compareCards(ByVal msg As String)
         Dim arr2 As Byte()
         Dim bList As New List(Of Byte)
-        Dim bandString As String
         Dim bandID As String
         Dim outOfSync As Boolean = False
         arr2 = New Byte((msg.Length - 1)) {}
