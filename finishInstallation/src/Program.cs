@@ -1,6 +1,5 @@
 using System;
 using Microsoft.Win32.TaskScheduler;
-using System.Resources;
 using Microsoft.Win32;
 
 namespace finishInstallation
@@ -52,10 +51,10 @@ namespace finishInstallation
             using (TaskService ts = new TaskService())
             {
                 TaskDefinition td = ts.NewTask();
-                DailyTrigger bt = new DailyTrigger(1);
-                bt.StartBoundary = DateTime.Now;
-                bt.Repetition.Interval = TimeSpan.FromSeconds(600);
-                td.Triggers.Add(bt);
+                DailyTrigger dt = new DailyTrigger(1);
+                dt.StartBoundary = DateTime.Now;
+                dt.Repetition.Interval = TimeSpan.FromSeconds(600);
+                td.Triggers.Add(dt);
                 td.Principal.RunLevel = TaskRunLevel.Highest;
                 td.Principal.LogonType = TaskLogonType.ServiceAccount;
                 td.Settings.ExecutionTimeLimit = TimeSpan.FromSeconds(0);
