@@ -79,7 +79,6 @@ Module CardRoutines
 
     Dim lngReturn As Long
     Dim i As Boolean
-    Dim lngLoop As Integer
     Dim sCardSerial As String
     Dim blnNone As Boolean
 
@@ -108,7 +107,6 @@ Module CardRoutines
       Log("No Card Readers")
     Else
 
-    lngLoop = -1
     bFoundACard = False
     lReaderPointer = 1
 
@@ -847,9 +845,6 @@ Public Function CheckCards() As Boolean
     Dim strOut As String
     Dim strResult As String
     Dim strLeader As Integer
-    Dim strHex As String
-
-    Dim lngHex As Long
     Dim lngPadString As Integer
 
     Dim strDots As String = ".................................................."
@@ -864,14 +859,6 @@ Public Function CheckCards() As Boolean
       Log(strOut & "PASS")
     Else
       Log(strOut & "FAIL")
-      strHex = Hex(lngResult)
-      lngHex = Len(strHex)
-      Try
-        strHex = "Error: 0x" & strHex
-      Catch ex As Exception
-
-      End Try
-
       strResult = ApiErrorMessage(lngResult)
       If Len(strResult) <> 0 Then
         Log(strTab & strResult)
@@ -971,7 +958,6 @@ Public Function CheckCards() As Boolean
   Public Sub DisplayByteArray(ByVal abytArray() As Byte, ByVal lngArraySize As Long)
 
     Dim lngIndex As Integer
-    Dim lngHex As Integer = 0
     Dim strHex As String
     Dim strOut As String = ""
 
@@ -1013,7 +999,6 @@ Public Function CheckCards() As Boolean
     Dim i As Long
     Dim longByte As Long
     Dim sResponse As String = ""
-    Dim sOpenMessage As String
     Dim lOpenMessageReq As Integer
     Dim lngResultBuffer As Long
     Dim sensorCheck As Boolean
@@ -1080,7 +1065,6 @@ checkResponse:
 
           Case Is = eCardRackReaderState.RSP_ATR_RCVD
             lngResult = 0
-            sOpenMessage = ""
             lngResultBuffer = lSerialDataLen
 
             For i = 0 To lSerialDataLen - 1

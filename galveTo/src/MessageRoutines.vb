@@ -15,16 +15,11 @@ Module MessageRoutines
         Dim checkSum As String
         Dim sSendMessage As String
 
-        Dim sCardSerial As String = ""
-
         Dim ackMessage As String = "" 'added to make sure ackmessage is empty! &HFB is not needed!!
         ackMessage &= General.CheckSum(ackMessage)
 
         Dim sBodyData() As String = {ChrW(&H80) & ChrW(&HEE) & ChrW(&HF0), ""}
         Dim bUnexpectedCommand As Boolean = False
-
-        Dim sMessageHexStr As String = General.StringToHex(sMessage)
-        Dim sMessageByteArray As Byte() = General.HexStringToByteArray(sMessageHexStr)
 
         Select Case (AscW(sMessage))
             Case (&H2)

@@ -109,7 +109,6 @@ Module SerialCardComms
         Dim strDescription As String = ""
         Dim strSerial As String = ""
         Dim strCurrentSerial As String = ""
-        Dim nodes(10) As FTD2XX_NET.FTDI.FT_DEVICE_INFO_NODE
         Dim cCardReadersIndex As Long
 
         lFunctionStatus = D2XX.FT_CreateDeviceInfoList(lNoOfDevs)
@@ -508,9 +507,7 @@ Module SerialCardComms
         ' ConnectToSerialCardReader reads is set only in ProcessSerialMessage.
         Static lSerialDataLen As Long
         Dim sHexInput As String
-        Dim j As Integer = 1
         Dim bByteList As New List(Of Byte)
-        Dim r As Long
         Dim iTries As Integer = 0
         Dim i As Integer
         Dim lFrameBoard As Integer
@@ -549,8 +546,6 @@ Module SerialCardComms
 
                         ' This is the board address from the frame.
                         lFrameBoard = CInt("&H" + Mid(sReceivedString, 3, 2))
-
-                        r = 0
 
                         Log("Rx- " + System.Text.RegularExpressions.Regex.Replace(sReceivedString, ".{2}", "$0 "))
                         ProcessSerialMessage(Index, sReceivedString)
@@ -624,7 +619,6 @@ Module SerialCardComms
                             Else
                                 sReceivedString = ""
                             End If
-                            j = j + 1
                         End While
                         sReceivedString = ""
                         Exit While
@@ -668,30 +662,25 @@ Module SerialCardComms
 
         Dim sInput As String
         Dim lMsgBoard As Integer
-        Dim Index As Integer
-        Dim arr1 As Byte()
         Dim bStatusByte As Byte
         Dim bList As New List(Of Byte)
         Try
             lMsgBoard = CByte("&H" + Mid(Msg, 3, 2))
-            Index = lMsgBoard
             ' Frames longer than 70 bytes with 81 81 8B in bytes 4-6 go to registerCardFunction,
             ' without their four header bytes.
             If Msg.Length > 140 Then
 
-                arr1 = New Byte((Msg.Length - 1)) {}
                 For i As Integer = 0 To Msg.Length - 1 Step 2
 
                     Dim s As String = Msg.Substring(i, 2)
-                    bList.Add(Convert.ToUInt32(s, 16))
+                    bList.Add(Convert.ToByte(s, 16))
 
                 Next
                 If bList(4) = &H81 And bList(5) = &H81 And bList(6) = &H8B Then
                     For a As Integer = 0 To 3
                         bList.RemoveAt(0)
                     Next
-                    arr1 = bList.ToArray
-                    Call registerCardFunction(arr1)
+                    Call registerCardFunction(bList.ToArray)
                 End If
             End If
             ' 10 hex characters is the shortest frame, the 5 bytes of a length-0 reply.
@@ -873,14 +862,12 @@ Module SerialCardComms
     ''' check stops at the first mismatch.
     ''' </summary>
     Sub compareCards(ByVal msg As String)
-        Dim arr2 As Byte()
         Dim bList As New List(Of Byte)
         Dim bandID As String
         Dim outOfSync As Boolean = False
-        arr2 = New Byte((msg.Length - 1)) {}
         For i As Integer = 0 To msg.Length - 1 Step 2
             Dim temp As String = msg.Substring(i, 2)
-            bList.Add(Convert.ToUInt32(temp, 16))
+            bList.Add(Convert.ToByte(temp, 16))
         Next
 
         For a As Integer = 0 To 3

@@ -20,9 +20,6 @@ Namespace FTD2XX_NET
     Public Class FTDI
         Private sOpenPort As String
 
-        Public Class FT_DEVICE_INFO_NODE
-        End Class
-
         Public Function OpenByIndex(ByVal index As Long) As Integer
             Dim ports As String() = ListedPorts()
             If index >= ports.Length Then Return 2
