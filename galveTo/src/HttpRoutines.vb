@@ -31,7 +31,7 @@ Module HttpRoutines
                 General.currentSession = Left(sLine, InStr(sLine, " ") - 1)
                 If Not General.currentSessions.Contains(General.currentSession) Then General.currentSessions.Add(General.currentSession)
                 LogicMain.bDORAisActive = True
-                MessageRoutines.lHandleMessage(General.HexToString(Mid(sLine, InStr(sLine, " ") + 1).Trim()))
+                MessageRoutines.HandleMessage(General.HexToString(Mid(sLine, InStr(sLine, " ") + 1).Trim()))
                 LogicMain.bDORAisActive = False
             End If
         Next

@@ -43,7 +43,7 @@ Module LogicMain
     ''' <summary>
     ''' Updates the reader whose card has come or gone, then re-arms the serial detection timer.
     ''' </summary>
-    Public Sub MainFormTimerCardCheckTimer()
+    Public Sub cardCheck_Timer()
         CheckCards()
         If sCardReaderToUpdate IsNot Nothing Then UpdateCardReader(sCardReaderToUpdate)
         serialDetectionTmr.Enabled = True
@@ -52,7 +52,7 @@ Module LogicMain
     ''' <summary>
     ''' Keeps each card that a session holds from Windows 8's idle reset.
     ''' </summary>
-    Public Sub MainFormTimerWin8CardPing()
+    Public Sub win8CardPing_Timer()
         For Each card In General.smartcardData
             If card.session IsNot Nothing AndAlso card.session <> "Idle" AndAlso Len(card.handle) > 0 Then
                 SCardBeginTransaction(CLng(card.handle))
@@ -63,7 +63,7 @@ Module LogicMain
     ''' <summary>
     ''' Starts a new log file when the day has changed.
     ''' </summary>
-    Public Sub MainFormTimerCheckupTimer()
+    Public Sub checkup_Timer()
         If DateTime.Today <> LogRoutines.dLogDate Then LogRoutines.NewLogFile()
     End Sub
 End Module

@@ -1,5 +1,5 @@
 Module MessageRoutines
-    Sub lHandleMessage(sMessage As String)
+    Sub HandleMessage(sMessage As String)
 
         Static sFileName, sTempPath As String, lFileSize, lBytesReceived As Long, iDataLength As Long
         Dim sMessageData As String

@@ -69,15 +69,15 @@ Module Timers
     End Sub
 
     Public Sub OnTimedEventCardPing(source As Object, e As ElapsedEventArgs)
-        MainFormTimerCardCheckTimer()
+        cardCheck_Timer()
     End Sub
 
     Public Sub OnTimedEventWin8Ping(source As Object, e As ElapsedEventArgs)
-        MainFormTimerWin8CardPing()
+        win8CardPing_Timer()
     End Sub
 
     Public Sub OnTimedEventLogTimer(source As Object, e As ElapsedEventArgs)
-        MainFormTimerCheckupTimer()
+        checkup_Timer()
     End Sub
 
     Public Sub OnTimedEventSerialDetectionTimer(source As Object, e As ElapsedEventArgs)

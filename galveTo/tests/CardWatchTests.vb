@@ -15,13 +15,13 @@ Public Class CardWatchTests
         StartWith("Reader A = " & a, "Reader B =")
 
         Readers("Reader A = " & a, "Reader B = " & b)
-        LogicMain.MainFormTimerCardCheckTimer()
+        LogicMain.cardCheck_Timer()
         Assert.Equal({Post("HOST_ADD_CARD", "", SerialB & ";Reader B")}, Posts())
         Assert.True(Timers.serialDetectionTmr.Enabled)
         StopTimers()
 
         Readers("Reader A =", "Reader B = " & b)
-        LogicMain.MainFormTimerCardCheckTimer()
+        LogicMain.cardCheck_Timer()
         Assert.Contains(Post("HOST_DELETE_CARD", "", SerialA & ";Reader A"), Posts())
         Assert.Equal(CardRoutines.NO_CARD, CardRoutines.sReadersAndCards(2, 1))
         StopTimers()
@@ -35,7 +35,7 @@ Public Class CardWatchTests
         StartWith("Reader A =")
 
         Readers("Reader A = " & Card("mute.card", lines))
-        LogicMain.MainFormTimerCardCheckTimer()
+        LogicMain.cardCheck_Timer()
         StopTimers()
 
         Assert.Equal({Post("HOST_CARD_UNRESPONSIVE", "", "Reader A")}, Posts())
@@ -56,12 +56,12 @@ Public Class CardWatchTests
     Public Sub TheWin8PingKeepsTheCardsThatSessionsHold()
         StartWith("Reader A = " & CompanyCard("a.card", "11 22 33 44 55 66 77 88", "01 02 03 04 05 06 07 08"))
         IO.File.WriteAllText(PcscLog, "")
-        LogicMain.MainFormTimerWin8CardPing()
+        LogicMain.win8CardPing_Timer()
         Assert.Equal("", IO.File.ReadAllText(PcscLog))
 
         Answer("S1", TakeCard(SerialA))
         IO.File.WriteAllText(PcscLog, "")
-        LogicMain.MainFormTimerWin8CardPing()
+        LogicMain.win8CardPing_Timer()
 
         Assert.Equal("SCardBeginTransaction" & General.smartcardData(0).handle & " Reader A", IO.File.ReadAllText(PcscLog).Trim())
     End Sub
@@ -75,7 +75,7 @@ Public Class CardWatchTests
         LogRoutines.sLogFile = sYesterday
         LogRoutines.dLogDate = DateTime.Today.AddDays(-1)
 
-        LogicMain.MainFormTimerCheckupTimer()
+        LogicMain.checkup_Timer()
         Log("the day after")
 
         Assert.DoesNotContain("the day after", IO.File.ReadAllText(sYesterday))

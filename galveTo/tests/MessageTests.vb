@@ -11,7 +11,7 @@ Public Class MessageTests
     End Function
 
     ''' <summary>
-    ''' The reply data lHandleMessage builds for an answer (code 1: the ATR, 3: a card answer).
+    ''' The reply data HandleMessage builds for an answer (code 1: the ATR, 3: a card answer).
     ''' </summary>
     Private Shared Function Reply(ByVal iCode As Integer, ByVal sAnswerHex As String) As String
         Dim sAnswer As String = General.HexToString(sAnswerHex)
