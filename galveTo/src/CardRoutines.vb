@@ -272,7 +272,7 @@ Module CardRoutines
       'dont redo board list if not a startup.
       If LogicMain.bStartUp Or SerialCardComms.bSerialTimeout Then
         SerialCardComms.bSerialTimeout = False
-        ReDim lBoardList(lNumOfPorts * 2 - 1, 255)
+        ReDim sBoardList(lNumOfPorts * 2 - 1, 255)
         EnumerateSerialReaders()
       Else
         Log("bStartUp and bSerialTimeout are false.")
@@ -283,7 +283,7 @@ Module CardRoutines
 
         For lCOM = 0 To lNumOfPorts - 1
             For lLoop = 0 To 255
-                If lBoardList(lCOM * 2, lLoop) = "HIT" Then
+                If sBoardList(lCOM * 2, lLoop) = "HIT" Then
                     If Not ReaderExists(CreateSerialReaderString(lCOM, lLoop)) Then
                         ReDim Preserve sReadersAndCards(2, UBound(sReadersAndCards, 2) + 1)
                         sReadersAndCards(1, UBound(sReadersAndCards, 2)) = CreateSerialReaderString(lCOM, lLoop)
@@ -1079,7 +1079,7 @@ checkResponse:
 
           Case Is = 0
             ' if no response from card then report system error
-            If lBoardList(lCurrentCom * 2, lCurrentBoard) = "HIT" Then
+            If sBoardList(lCurrentCom * 2, lCurrentBoard) = "HIT" Then
               LogRoutines.Log("Polling Master Error")
               lngResult = eCardRackReaderState.RSP_ATR_RCVD
               GoTo checkResponse

@@ -2,7 +2,7 @@ Imports System.IO.Ports
 Module SerialCardComms
     Public SerialComPorts(0) As String
     Public lNumOfPorts As Long
-    Public lBoardList(0, 0) As String
+    Public sBoardList(0, 0) As String
     Public lDevHandles() As Long
     Public lCurrentBoard As Integer
     Public lCurrentCom As Integer
@@ -147,7 +147,7 @@ Module SerialCardComms
             lNumOfPorts = GetArrayLength(SerialComPorts)
             If lNumOfPorts > 0 Then
                 ReDim Preserve SerialComPorts(GetArrayLength(SerialComPorts) - 1)
-                ReDim lBoardList(lNumOfPorts * 2 - 1, 255)
+                ReDim sBoardList(lNumOfPorts * 2 - 1, 255)
             End If
         ElseIf lNoOfDevs < oldDevs Then
             lNumOfPorts = 0
@@ -275,7 +275,7 @@ Module SerialCardComms
             Dim lTries As Integer = 0
             lCurrentCom = ExtractSerialPort(sreader)
             lCurrentBoard = ExtractSerialReader(sreader)
-            While lBoardList(lCurrentCom * 2 + 1, lCurrentBoard) <> "No card"
+            While sBoardList(lCurrentCom * 2 + 1, lCurrentBoard) <> "No card"
                 Dim lThisCard As Integer = lCurrentBoard
                 lResult = SendSerialMessage("20", lCurrentCom, lCurrentBoard)
                 ' A reply from another board during the wait hands on neither its status nor an
@@ -301,7 +301,7 @@ Module SerialCardComms
                             unresponsiveReaders.Add(CreateSerialReaderString(lCurrentCom, lCurrentBoard))
                             post("HOST_CARD_UNRESPONSIVE", CreateSerialReaderString(lCurrentCom, lCurrentBoard))
                             unresponsiveCardCount = 0
-                            lBoardList(lCurrentCom * 2 + 1, lCurrentBoard) = "No card"
+                            sBoardList(lCurrentCom * 2 + 1, lCurrentBoard) = "No card"
                         End If
                         Return 1
                     End If
@@ -327,7 +327,7 @@ Module SerialCardComms
 
         lCurrentCom = ExtractSerialPort(sreader)
         lCurrentBoard = ExtractSerialReader(sreader)
-        If lBoardList(lCurrentCom * 2 + 1, lCurrentBoard) = "No card" Then
+        If sBoardList(lCurrentCom * 2 + 1, lCurrentBoard) = "No card" Then
             Return (False)
         Else
             If unresponsiveReaders.Contains(CreateSerialReaderString(lCurrentCom, lCurrentBoard)) Then
@@ -693,7 +693,7 @@ Module SerialCardComms
                 Else
                     bStatusByte = CByte("&H" + Mid(Msg, 7, 2))
                     ' A C5 status carries a per-reader state list, which is checked against
-                    ' lBoardList.
+                    ' sBoardList.
                     If bStatusByte = &HC5 Then
                         Call compareCards(Msg)
 
@@ -709,16 +709,16 @@ Module SerialCardComms
                 Else
                     'Returning a status when the rack is swiched off
                 End If
-                ' Frames from address 0 never change lBoardList.
+                ' Frames from address 0 never change sBoardList.
                 If CInt("&H" + Mid(Msg, 1, 2)) = &H55 And lMsgBoard <> 0 Then
 
                     If bStatusByte > 0 Then
                         ' Row com*2 holds the board state for each address from 0 to 255; row
                         ' com*2+1 holds the card state.
-                        If lBoardList(lCurrentCom * 2, lMsgBoard) = "MISS" Then newReader = True
-                        lBoardList(lCurrentCom * 2, lMsgBoard) = "HIT"
+                        If sBoardList(lCurrentCom * 2, lMsgBoard) = "MISS" Then newReader = True
+                        sBoardList(lCurrentCom * 2, lMsgBoard) = "HIT"
                         If bStatusByte = eCardRackReaderState.CARD_MISSING Then
-                            lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "No card" 'no card
+                            sBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "No card" 'no card
                             ' When the card is removed from a reader marked unresponsive, the
                             ' server is told and the reader is cleared from the list.
                             If unresponsiveReaders.Count > 0 Then
@@ -731,7 +731,7 @@ Module SerialCardComms
                             End If
 
                         ElseIf bStatusByte = eCardRackReaderState.CARD_PRESENT Then
-                            lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT" 'card
+                            sBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT" 'card
                         ElseIf bStatusByte = eCardRackReaderState.CARD_UNRESPONSIVE Then
                             sReadersAndCards(eCardReaderStates.CurrentState, lReaderPointer) = "UNRESPONSIVE"
                             strCurrentReader = sReadersAndCards(eCardReaderStates.DeviceName, lReaderPointer)
@@ -741,11 +741,11 @@ Module SerialCardComms
                                 unresponsiveReaders.Add(strCurrentReader)
                             End If
 
-                            lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT" 'card present
+                            sBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT" 'card present
                         ElseIf bStatusByte = 4 Then
-                            lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "WAIT"
+                            sBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "WAIT"
                         ElseIf bStatusByte = eCardRackReaderState.RSP_ATR_RCVD And lCurrentBoard = lMsgBoard Then
-                            lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT"
+                            sBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT"
                             lSerialDataLen = CInt("&H" & Mid(Msg, 5, 2))
                             ' The array has one element more than the length byte. The ATR text
                             ' starts after the status byte, so a length of 0x0A fills 10 bytes.
@@ -771,17 +771,17 @@ Module SerialCardComms
                                 sendMessageAttempt = 3
                             End If
                         ElseIf bStatusByte = eCardRackReaderState.RSP_MSG_ACC Then
-                            lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "MSG_ACC"
+                            sBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "MSG_ACC"
                         ElseIf bStatusByte > eCardRackReaderState.CARD_MISSING And bStatusByte < eCardRackReaderState.RSP_MSG_ACC Then
-                            lBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT"
+                            sBoardList(lCurrentCom * 2 + 1, lMsgBoard) = "HIT"
                         ElseIf bStatusByte > eCardRackReaderState.RSP_MSG_ACC Then
-                            lBoardList(lCurrentCom * 2, lMsgBoard) = "NAK"
+                            sBoardList(lCurrentCom * 2, lMsgBoard) = "NAK"
                         Else
-                            lBoardList(lCurrentCom * 2, lMsgBoard) = "NAK"
+                            sBoardList(lCurrentCom * 2, lMsgBoard) = "NAK"
                         End If
                     Else
-                        If lBoardList(lCurrentCom * 2, lMsgBoard) = "HIT" Then
-                            lBoardList(lCurrentCom * 2, lMsgBoard) = "MISS"
+                        If sBoardList(lCurrentCom * 2, lMsgBoard) = "HIT" Then
+                            sBoardList(lCurrentCom * 2, lMsgBoard) = "MISS"
                             Log("Polling Master Error 1")
                         End If
                     End If
@@ -858,7 +858,7 @@ Module SerialCardComms
     End Function
     ''' <summary>
     ''' Bytes after the four header bytes and before the checksum stand for readers 1 onwards on
-    ''' port 0. The second hex digit of each byte is compared with lBoardList rows 0 and 1, and the
+    ''' port 0. The second hex digit of each byte is compared with sBoardList rows 0 and 1, and the
     ''' check stops at the first mismatch.
     ''' </summary>
     Sub compareCards(ByVal msg As String)
@@ -879,40 +879,40 @@ Module SerialCardComms
 
             bandID = Hex(bList(q))
             bandID = Mid(bandID, 2, 1)
-            If Not lBoardList(0, q + 1) = Nothing Then
+            If Not sBoardList(0, q + 1) = Nothing Then
                 Select Case bandID
                     Case "0"
-                        If Not lBoardList(0, q + 1) = "MISS" Then
+                        If Not sBoardList(0, q + 1) = "MISS" Then
                             outOfSync = True
                             Call Log("Reader " + q.ToString + " is out of sync")
                             Exit For
                         End If
                     Case "1"
-                        If Not lBoardList(1, q + 1) = "No card" Then
+                        If Not sBoardList(1, q + 1) = "No card" Then
                             outOfSync = True
                             Call Log("Reader " + q.ToString + " is out of sync")
                             Exit For
                         End If
                     Case "2"
-                        If Not lBoardList(0, q + 1) = "HIT" Then
+                        If Not sBoardList(0, q + 1) = "HIT" Then
                             outOfSync = True
                             Call Log("Reader " + q.ToString + " is out of sync")
                             Exit For
                         End If
                     Case "3"
-                        If Not lBoardList(0, q + 1) = "HIT" Then
+                        If Not sBoardList(0, q + 1) = "HIT" Then
                             outOfSync = True
                             Call Log("Reader " + q.ToString + " is out of sync")
                             Exit For
                         End If
                     Case "4"
-                        If Not lBoardList(1, q + 1) = "WAIT" Then
+                        If Not sBoardList(1, q + 1) = "WAIT" Then
                             outOfSync = True
                             Call Log("Reader " + q.ToString + " is out of sync")
                             Exit For
                         End If
                     Case "5"
-                        If Not lBoardList(0, q + 1) = "HIT" Then
+                        If Not sBoardList(0, q + 1) = "HIT" Then
                             Log("Reader " + q.ToString + " is out of sync")
                             outOfSync = True
                             Exit For

@@ -38,8 +38,8 @@ Public Class RackTests
         Prepare()
         OpenRack("171 =")
         Assert.Equal(1, SerialCardComms.Serial_GetStatus(SerialCardComms.CreateSerialReaderString(0, 171)))
-        Assert.Equal("HIT", SerialCardComms.lBoardList(0, 171))
-        Assert.Equal("No card", SerialCardComms.lBoardList(1, 171))
+        Assert.Equal("HIT", SerialCardComms.sBoardList(0, 171))
+        Assert.Equal("No card", SerialCardComms.sBoardList(1, 171))
     End Sub
 
     <Fact>
@@ -58,7 +58,7 @@ Public Class RackTests
         SerialCardComms.CardRackMsgIncoming(0)
 
         Assert.Equal(2, SerialCardComms.bSerialStatusByte)
-        Assert.Equal("HIT", SerialCardComms.lBoardList(1, 1))
+        Assert.Equal("HIT", SerialCardComms.sBoardList(1, 1))
         Assert.Equal("", General.sReceivedString)
     End Sub
 
@@ -72,8 +72,8 @@ Public Class RackTests
         Threading.Thread.Sleep(500)
 
         Assert.Equal(2, SerialCardComms.Serial_GetStatus(Reader1))
-        Assert.Equal("No card", SerialCardComms.lBoardList(1, 2))
-        Assert.Equal("HIT", SerialCardComms.lBoardList(1, 1))
+        Assert.Equal("No card", SerialCardComms.sBoardList(1, 2))
+        Assert.Equal("HIT", SerialCardComms.sBoardList(1, 1))
 
         ' Board 2's reply comes after board 1's: the status and board stay board 1's.
         SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA 55 02 00 00 A9"), 0, 10)
@@ -111,7 +111,7 @@ Public Class RackTests
         SerialCardComms.ProcessSerialMessage(0, "55010004A6")
         SerialCardComms.ProcessSerialMessage(0, "550001C514D1")
 
-        Assert.Equal("WAIT", SerialCardComms.lBoardList(1, 1))
+        Assert.Equal("WAIT", SerialCardComms.sBoardList(1, 1))
         Assert.False(SerialCardComms.bOutOfSync)
     End Sub
 
