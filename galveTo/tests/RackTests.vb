@@ -3,10 +3,6 @@ Public Class RackTests
     Private Const Reader2 As String = "PritaFen-SmartCardRack 0:Reader 2"
     Private Const Reader3 As String = "PritaFen-SmartCardRack 0:Reader 3"
 
-    Private Function Frame(ByVal sHex As String) As Byte()
-        Return General.HexStringToByteArray(sHex)
-    End Function
-
     ''' <summary>
     ''' Puts a port that raises no DataReceived in place of the rack's, so that a reply waits in it
     ''' until the test or SCRackRx_Timer reads it.
@@ -27,9 +23,9 @@ Public Class RackTests
         Assert.Contains(vbTab & Reader1 & vbLf, LogText())
         Assert.Contains(vbTab & Reader2 & vbLf, LogText())
         Assert.Contains(vbTab & Reader3 & vbLf, LogText())
-        Assert.Equal({"HOST_ADD_CARD" & vbTab & vbTab & "11223344556677880102030405060708;Reader A",
-                      "HOST_ADD_CARD" & vbTab & vbTab & "C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8;" & Reader1,
-                      "HOST_CARD_UNRESPONSIVE" & vbTab & vbTab & Reader3}, Posts())
+        Assert.Equal({Post("HOST_ADD_CARD", "", "11223344556677880102030405060708;Reader A"),
+                      Post("HOST_ADD_CARD", "", "C1C2C3C4C5C6C7C8D1D2D3D4D5D6D7D8;" & Reader1),
+                      Post("HOST_CARD_UNRESPONSIVE", "", Reader3)}, Posts())
     End Sub
 
     <Fact>
@@ -49,7 +45,7 @@ Public Class RackTests
         UnwatchedPort()
         ' Board 1 is polled, as Serial_GetStatus does.
         SerialCardComms.lCurrentBoard = 1
-        SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA"), 0, 5)
+        SerialCardComms.SCRackComm(0).Write(General.HexStringToByteArray("55 01 00 00 AA"), 0, 5)
         Threading.Thread.Sleep(500)
         Dim firstRead(2) As Byte
         SerialCardComms.SCRackComm(0).Read(firstRead, 0, 3)
@@ -68,7 +64,7 @@ Public Class RackTests
         OpenRack("1 = " & RackCard(), "2 =")
         UnwatchedPort()
         ' Board 2's reply is waiting when board 1 is polled.
-        SerialCardComms.SCRackComm(0).Write(Frame("55 02 00 00 A9"), 0, 5)
+        SerialCardComms.SCRackComm(0).Write(General.HexStringToByteArray("55 02 00 00 A9"), 0, 5)
         Threading.Thread.Sleep(500)
 
         Assert.Equal(2, SerialCardComms.Serial_GetStatus(Reader1))
@@ -76,7 +72,7 @@ Public Class RackTests
         Assert.Equal("HIT", SerialCardComms.sBoardList(1, 1))
 
         ' Board 2's reply comes after board 1's: the status and board stay board 1's.
-        SerialCardComms.SCRackComm(0).Write(Frame("55 01 00 00 AA 55 02 00 00 A9"), 0, 10)
+        SerialCardComms.SCRackComm(0).Write(General.HexStringToByteArray("55 01 00 00 AA 55 02 00 00 A9"), 0, 10)
         Threading.Thread.Sleep(500)
         SerialCardComms.CardRackMsgIncoming(0)
         Assert.Equal(2, SerialCardComms.bSerialStatusByte)
@@ -93,7 +89,7 @@ Public Class RackTests
         Assert.Equal(0, SerialCardComms.Serial_GetStatus(Reader2))
         UnwatchedPort()
         ' The C0 ping's list and board 1's status come in one read.
-        SerialCardComms.SCRackComm(0).Write(Frame("55 00 00 C0 EB 55 01 00 00 AA"), 0, 10)
+        SerialCardComms.SCRackComm(0).Write(General.HexStringToByteArray("55 00 00 C0 EB 55 01 00 00 AA"), 0, 10)
         Threading.Thread.Sleep(500)
 
         SerialCardComms.CardRackMsgIncoming(0)
@@ -148,7 +144,7 @@ Public Class RackTests
         Assert.Equal(1, SerialCardComms.Serial_GetStatus(Reader3))
         StopTimers()
 
-        Assert.Equal({"HOST_CARD_REMUNRESPONSIVE" & vbTab & vbTab & Reader3}, Posts())
+        Assert.Equal({Post("HOST_CARD_REMUNRESPONSIVE", "", Reader3)}, Posts())
         Assert.Empty(SerialCardComms.unresponsiveReaders)
     End Sub
 

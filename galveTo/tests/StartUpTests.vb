@@ -12,9 +12,9 @@ Public Class StartUpTests
         SerialCardComms.DefineComPorts()
         StartReaders()
 
-        Assert.Equal({"HOST_ADD_CARD" & vbTab & vbTab & SerialA & ";Reader A",
-                      "HOST_ADD_CARD" & vbTab & vbTab & SerialB & ";Reader B",
-                      "HOST_CARD_UNRESPONSIVE" & vbTab & vbTab & "Reader D"}, StandIns.Posts())
+        Assert.Equal({Post("HOST_ADD_CARD", "", SerialA & ";Reader A"),
+                      Post("HOST_ADD_CARD", "", SerialB & ";Reader B"),
+                      Post("HOST_CARD_UNRESPONSIVE", "", "Reader D")}, StandIns.Posts())
         Assert.Contains("Checking Card Reader 4 of 4", IO.File.ReadAllText(LogRoutines.sLogFile))
         Assert.Equal(4, CardRoutines.lNumberOfCardReaders)
         Assert.Equal({SerialA, SerialB}, Array.ConvertAll(General.smartcardData, Function(c) c.serial))
@@ -28,7 +28,7 @@ Public Class StartUpTests
         StandIns.Prepare("Reader A = " & Card("refusing.card", {"atr 3B 95 13 81 01 80 73 FF 01 00 0B"}.Concat(rules).ToArray()))
         StartReaders()
 
-        Assert.Equal({"HOST_CARD_UNRESPONSIVE" & vbTab & vbTab & "Reader A"}, StandIns.Posts())
+        Assert.Equal({Post("HOST_CARD_UNRESPONSIVE", "", "Reader A")}, StandIns.Posts())
         Assert.Equal(CardRoutines.SERIAL_NOT_VALID, CardRoutines.sReadersAndCards(2, 1))
         Assert.Empty(General.smartcardData)
     End Sub
@@ -38,6 +38,6 @@ Public Class StartUpTests
         StandIns.Prepare("Reader A = " & Card("a.card", "atr 3B 95 13 81 01 80 73 FF 01 00 0B", "00 B0 00 00 08 = 11 22 33 44 55 66 77 88 90 00", "00 B0 00 01 08 = 6D 00", "= 90 00"))
         StartReaders()
 
-        Assert.Equal({"HOST_ADD_CARD" & vbTab & vbTab & "1122334455667788;Reader A"}, StandIns.Posts())
+        Assert.Equal({Post("HOST_ADD_CARD", "", "1122334455667788;Reader A")}, StandIns.Posts())
     End Sub
 End Class
